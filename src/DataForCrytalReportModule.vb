@@ -114,16 +114,16 @@ Module DataForCrytalReportModule
 
         Try
             'Create data to select
-            CreateSelectDocumentForPrint(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+            GenerateDataForCrytalReportSQL.CreateSelectDocumentForPrint(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
             ' Each document is staged under the current staff ID, and the header and detail
             ' queries below read back rows by that same ID. docShopID and docTypeID must be at
             ' least as long as docID.
             For i As Integer = 0 To docID.Length - 1
-                InsertDataInSelectDocumentForPrint(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID, docID(i), docShopID(i), docTypeID(i))
+                GenerateDataForCrytalReportSQL.InsertDataInSelectDocumentForPrint(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID, docID(i), docShopID(i), docTypeID(i))
             Next
 
             'Load header document
-            Dim dtHeader As DataTable = GetGroupOfDocument(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID, clsVariable.DocLangID, isGroupByToInvID)
+            Dim dtHeader As DataTable = GenerateDataForCrytalReportSQL.GetGroupOfDocument(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID, clsVariable.DocLangID, isGroupByToInvID)
             ' No matching headers is not an error. The preview stays empty and the call still
             ' succeeds.
             If dtHeader.Rows.Count = 0 Then
@@ -150,17 +150,17 @@ Module DataForCrytalReportModule
                     ' column is never read when it is absent.
                     If previewForCrytalReport.DocumentType = 1000 Then
                         'Special print get dept
-                        dtDocDetail = GetGroupOfDocumentDetailWithMaterialDeptName(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+                        dtDocDetail = GenerateDataForCrytalReportSQL.GetGroupOfDocumentDetailWithMaterialDeptName(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
                     Else
-                        dtDocDetail = GetGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+                        dtDocDetail = GenerateDataForCrytalReportSQL.GetGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
                     End If
                 Case Else
-                    dtDocDetail = GetGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+                    dtDocDetail = GenerateDataForCrytalReportSQL.GetGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
             End Select
 
             ' One inventory list serves every branch-name lookup in the loop, so the database is
             ' not queried per document.
-            Dim dtPLev As DataTable = ListAllInventoryView(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.OrderInventoryBy)
+            Dim dtPLev As DataTable = InventorySQL.ListAllInventoryView(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.OrderInventoryBy)
             Dim drfTmp() As DataRow
             Dim strDocumentTypeName As String = ""
             Dim strFromBranchName As String = ""
@@ -255,7 +255,7 @@ Module DataForCrytalReportModule
                                     ' The flag is True when the destination has no shop for
                                     ' material-department printing. It then stays set for
                                     ' following documents with the same ToInvID.
-                                    IsHideMaterialBelongToNonAccountingMode = Not IsInventoryHasShopForPrintMaterialDept(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("ToInvID"))
+                                    IsHideMaterialBelongToNonAccountingMode = Not GenerateDataForCrytalReportSQL.IsInventoryHasShopForPrintMaterialDept(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("ToInvID"))
                                 End If
                             Else
 
@@ -267,7 +267,7 @@ Module DataForCrytalReportModule
                                 ' destination inventory. The company's own code goes to
                                 ' strCompAccCode further down.
                                 Case Document_Data.DocumentFormType.Form_TransferFromBranch, Document_Data.DocumentFormType.Form_VendorRequest_VAT_F
-                                    strAccountingCode = GetAccountingCode(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("ToInvID"))
+                                    strAccountingCode = GenerateDataForCrytalReportSQL.GetAccountingCode(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("ToInvID"))
                             End Select
 
                             curToInvIDForAccountingCode = dtHeader.Rows(i)("ToInvID")
@@ -282,7 +282,7 @@ Module DataForCrytalReportModule
                 ' referenced document is found. In every other case the reference type is reset to
                 ' 0.
                 If dtHeader.Rows(i)("DocumentIDRef") > 0 Then
-                    Dim dtTmp As DataTable = GetDocumentNumberHeaderDateAndType(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("DocumentIDRef"), dtHeader.Rows(i)("DocIDRefShopID"), clsVariable.DocLangID)
+                    Dim dtTmp As DataTable = GenerateDataForCrytalReportSQL.GetDocumentNumberHeaderDateAndType(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("DocumentIDRef"), dtHeader.Rows(i)("DocIDRefShopID"), clsVariable.DocLangID)
                     If dtTmp.Rows.Count > 0 Then
                         strHeaderDocNoRef = pRoMiSeUtil.pRoMiSeUtil.GetDocumentHeader(dtTmp.Rows(0)("DocumentTypeHeader"), CInt(dtTmp.Rows(0)("DocumentYear")), CInt(dtTmp.Rows(0)("DocumentMonth")), dtTmp.Rows(0)("DocumentNumber"), clsVariable.DocYearSettingType)
                         previewForCrytalReport.SetDocumentRefDocDate(i, dtTmp.Rows(0)("DocumentDate"))
@@ -315,8 +315,8 @@ Module DataForCrytalReportModule
                     ' starting value.
                     Case Document_Data.DocumentFormType.Form_PurchaseOrder, Document_Data.DocumentFormType.Form_PurchaseOrder_VAT
                         isIncludePrice = True
-                        strTermOfPayment = GetTermOfPayment(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("TermOfPayment"), clsVariable.DocLangID)
-                        dtVendorList = GetVendorDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("VendorID"), clsVariable.DocLangID)
+                        strTermOfPayment = GenerateDataForCrytalReportSQL.GetTermOfPayment(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("TermOfPayment"), clsVariable.DocLangID)
+                        dtVendorList = InventorySQL.GetVendorDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("VendorID"), clsVariable.DocLangID)
 
                     Case Document_Data.DocumentFormType.Form_ReceiveProcess, Document_Data.DocumentFormType.Form_ReceiveProcess_VAT
                         isIncludePrice = True
@@ -325,7 +325,7 @@ Module DataForCrytalReportModule
                         If dtHeader.Rows(i)("VendorID") = 0 Then
                             dtVendorList = New DataTable
                         Else
-                            dtVendorList = GetVendorDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("VendorID"), clsVariable.DocLangID)
+                            dtVendorList = InventorySQL.GetVendorDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("VendorID"), clsVariable.DocLangID)
                         End If
 
                     Case Document_Data.DocumentFormType.Form_VendorRequest_VAT_F, Document_Data.DocumentFormType.Form_VendorRequest_VAT_R 'Request doc
@@ -380,7 +380,7 @@ Module DataForCrytalReportModule
                 If curProdLevIDForCompany <> dtHeader.Rows(i)("ProductLevelID") Then
                     ' Company details are cached by ProductLevelID in the same way as the branch
                     ' name.
-                    dtCompanyList = GetCompanyProfileAndAddress(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("ProductLevelID"), clsVariable.DocLangID)
+                    dtCompanyList = InventorySQL.GetCompanyProfileAndAddress(clsVariable.DocDBUtil, clsVariable.DocConn, dtHeader.Rows(i)("ProductLevelID"), clsVariable.DocLangID)
                     curProdLevIDForCompany = dtHeader.Rows(i)("ProductLevelID")
                 End If
 

@@ -165,7 +165,7 @@ Class DocumentBatchSQL
 
     Public Shared Function SearchWorkingDocumentBatchForDueDate(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal batchTypeID As Integer, ByVal batchInvID As Integer, ByVal dueDate As String) As DataTable
         Dim sqlStr As String = "Select DocumentBatchID, ShopID From DocumentBatch Where BatchTypeID = " & batchTypeID & _
-                                " AND DueDate = " & dueDate & " AND BatchStatus = " & 1 & _
+                                " AND BatchDueDate = " & dueDate & " AND BatchStatus = " & 1 & _
                                 " AND  BatchInvID = " & batchInvID & " Order by DocumentBatchID, ShopID "
         Return dbUtil.List(sqlStr, objCnn)
     End Function

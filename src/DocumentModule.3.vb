@@ -44,12 +44,12 @@ Partial Module DocumentModule
             refToDocDT = InventorySQL.GetDocument(clsVariable.DocDBUtil, clsVariable.DocConn, refDocID, refDocShopID, clsVariable.DocLangID)
             If refToDocDT.Rows.Count > 0 Then
                 Select Case refToDocDT.Rows(0)("DocumentStatus")
-                    Case Document_Data.DocumentStatus.Order_Delivering
+                    Case Document_Data.DocumentStatusType.Order_Delivering
                         oDocStt = oDocStt & ", 2"
                     ' A cancelled request never produces a transfer, and resultText carries the
                     ' message.
-                    Case Document_Data.DocumentStatus.Order_Cancelled
-                        resultText = LangModule.GetLanguageText(clsVariable, GlobalVariableModule.LanguageGroupEnum.COMMON_WORD, "เอกสารขอถูกยกเลิกไปแล้ว ไม่สามารถอนุญาตให้ทำการโอนสินค้าได้")
+                    Case Document_Data.DocumentStatusType.Order_Cancelled
+                        resultText = POSInventoryLangModule.POSInventoryLangModule.GetLanguageText(clsVariable.dtLangData, clsVariable.DocLangID, 8, "เอกสารขอถูกยกเลิกไปแล้ว ไม่สามารถอนุญาตให้ทำการโอนสินค้าได้")
                         Return False
                 End Select
             End If
@@ -60,7 +60,7 @@ Partial Module DocumentModule
                 ' A transfer still at Order_NewDocument is loaded with True. This is the flag
                 ' CopyDocDetailFromOtherDocument passes from thisDocumentInTemp. Transfers at
                 ' other statuses are loaded with False.
-                If refToDocDT.Rows(0)("DocumentStatus") = Document_Data.DocumentStatus.Order_NewDocument Then
+                If refToDocDT.Rows(0)("DocumentStatus") = Document_Data.DocumentStatusType.Order_NewDocument Then
                     Return LoadDocumentAndItDetail(clsVariable, refToDocDT.Rows(0)("DocumentID"), refToDocDT.Rows(0)("ShopID"), True, -1, -1, True, docData, resultText)
                 Else
                     Return LoadDocumentAndItDetail(clsVariable, refToDocDT.Rows(0)("DocumentID"), refToDocDT.Rows(0)("ShopID"), False, -1, -1, True, docData, resultText)

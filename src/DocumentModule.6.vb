@@ -63,7 +63,7 @@ Partial Module DocumentModule
                             InventorySQL.FinishDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, logDateTime, clsVariable.HasIsUpdateDocDetailField)
                             ' Updated in memory as well, so SendDocumentOnline below receives the
                             ' reference's new Finished status.
-                            docData.DocumentRefStatus = Document_Data.DocumentStatus.Finished
+                            docData.DocumentRefStatus = Document_Data.DocumentStatusType.Finished
                         End If
                     End If
 
@@ -185,8 +185,8 @@ Partial Module DocumentModule
 
                             Try
                                 'Set back to document status
-                                InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, Document_Data.DocumentStatus.Edited, logDateTime, approveStaffID)
-                                InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, Document_Data.DocumentStatus.Edited, logDateTime, approveStaffID)
+                                InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, Document_Data.DocumentStatusType.Edited, logDateTime, approveStaffID)
+                                InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, Document_Data.DocumentStatusType.Edited, logDateTime, approveStaffID)
                                 trans.Commit()
                             Catch ex2 As Exception
                                 ' A failure to restore the Edited status is discarded. resultText
@@ -204,7 +204,7 @@ Partial Module DocumentModule
         ' the online send. A failure leaves docData as it was, apart from DocumentRefStatus.
         RemoveZeroAmountMaterialFromDocDetailList(docData)
 
-        docData.DocumentStatus = Document_Data.DocumentStatus.Approved
+        docData.DocumentStatus = Document_Data.DocumentStatusType.Approved
 
         docData.DocumentDate = documentDate
         docData.ApproveDocStaffID = approveStaffID
@@ -281,7 +281,7 @@ Partial Module DocumentModule
 
         RemoveZeroAmountMaterialFromDocDetailList(docData)
 
-        docData.DocumentStatus = Document_Data.DocumentStatus.Approved
+        docData.DocumentStatus = Document_Data.DocumentStatusType.Approved
 
         docData.ApproveDocStaffID = approveStaffID
 
@@ -315,11 +315,11 @@ Partial Module DocumentModule
 
         dtDR = InventorySQL.GetDocumentFromReference(clsVariable.DocDBUtil, clsVariable.DocConn, docData.DocumentID, docData.DocumentShopID, sql, "")
 
-        Dim allDRStatus As Document_Data.DocumentStatus
+        Dim allDRStatus As Document_Data.DocumentStatusType
         ' With no referencing documents the PO is simply approved. dtTemp is an empty table, so
         ' the re-pricing block below is skipped.
         If dtDR.Rows.Count = 0 Then
-            allDRStatus = Document_Data.DocumentStatus.Approved
+            allDRStatus = Document_Data.DocumentStatusType.Approved
 
             dtTemp = New DataTable
 
@@ -331,9 +331,9 @@ Partial Module DocumentModule
 
             For i As Integer = 0 To dtDR.Rows.Count - 1
                 Select Case dtDR.Rows(i).Item("DocumentStatus")
-                    Case Document_Data.DocumentStatus.Cancelled
+                    Case Document_Data.DocumentStatusType.Cancelled
                         cancelDocument += 1
-                    Case Document_Data.DocumentStatus.Approved
+                    Case Document_Data.DocumentStatusType.Approved
                         canFinishDocument += 1
                     Case Else
                         drNoCount += 1
@@ -346,13 +346,13 @@ Partial Module DocumentModule
             ' falls through to Approved. Example: two Approved and one Cancelled gives Approved.
             ' Two Approved and one Edited gives Partial.
             If canFinishDocument = dtDR.Rows.Count Then
-                allDRStatus = Document_Data.DocumentStatus.Finished
+                allDRStatus = Document_Data.DocumentStatusType.Finished
             ElseIf cancelDocument = dtDR.Rows.Count Then
-                allDRStatus = Document_Data.DocumentStatus.Approved
+                allDRStatus = Document_Data.DocumentStatusType.Approved
             ElseIf drNoCount > 0 Then
-                allDRStatus = Document_Data.DocumentStatus.Partial
+                allDRStatus = Document_Data.DocumentStatusType.Partial
             Else
-                allDRStatus = Document_Data.DocumentStatus.Approved
+                allDRStatus = Document_Data.DocumentStatusType.Approved
             End If
 
 
@@ -386,11 +386,11 @@ Partial Module DocumentModule
 
 
             Select Case allDRStatus
-                Case Document_Data.DocumentStatus.Approved
+                Case Document_Data.DocumentStatusType.Approved
                     InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, approveDate, approveStaffID, logDateTime, clsVariable.HasIsUpdateDocDetailField)
-                Case Document_Data.DocumentStatus.Finished
+                Case Document_Data.DocumentStatusType.Finished
                     InventorySQL.FinishDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, logDateTime, clsVariable.HasIsUpdateDocDetailField)
-                Case Document_Data.DocumentStatus.Partial
+                Case Document_Data.DocumentStatusType.Partial
                     InventorySQL.ReferedDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, approveStaffID, 0, logDateTime, clsVariable.HasIsUpdateDocDetailField)
             End Select
 
@@ -485,9 +485,9 @@ Partial Module DocumentModule
                 ' even if it had been Partial or Approved before.
                 If Not InventorySQL.TestReferedDocumentHasMaterialAmountLeft(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, approveStaffID) Then
                     InventorySQL.FinishDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, logDateTime, clsVariable.HasIsUpdateDocDetailField)
-                    docData.DocumentRefStatus = Document_Data.DocumentStatus.Finished
+                    docData.DocumentRefStatus = Document_Data.DocumentStatusType.Finished
                 Else
-                    InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, Document_Data.DocumentStatus.Partial, logDateTime, approveStaffID)
+                    InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentRefID, docData.DocumentRefShopID, Document_Data.DocumentStatusType.Partial, logDateTime, approveStaffID)
                 End If
             End If
 
@@ -505,7 +505,7 @@ Partial Module DocumentModule
         RemoveZeroAmountMaterialFromDocDetailList(docData)
         ' The in-memory status is Approved even when the stored status was set to Finished or
         ' Partial above.
-        docData.DocumentStatus = Document_Data.DocumentStatus.Approved
+        docData.DocumentStatus = Document_Data.DocumentStatusType.Approved
 
         docData.ApproveDocStaffID = approveStaffID
         docData.ApproveDate = approvedDate
@@ -590,7 +590,7 @@ Partial Module DocumentModule
         End Try
 
         RemoveZeroAmountMaterialFromDocDetailList(docData)
-        docData.DocumentStatus = Document_Data.DocumentStatus.Approved
+        docData.DocumentStatus = Document_Data.DocumentStatusType.Approved
         docData.DocumentDate = documentDate
         docData.ApproveDocStaffID = approveStaffID
         docData.ApproveDate = approvedDate

@@ -1,7 +1,6 @@
 Imports pRoMiSeProgramProperty.Property
 
 Partial Module DocumentModule
-    Private Property LangModule As Object
 
     ''' <summary>
     ''' Recalculates each detail's price and VAT from the referenced document's detail rows. All
@@ -438,12 +437,12 @@ Partial Module DocumentModule
 
                 Select Case docData.DocumentStatus
                     Case 2
-                        lastOrderDate = InventorySQL.GetLastEndDayDocumentDate(clsVariable.DocDBUtil, clsVariable.DocConn, docData.DocumentInventoryID)
+                        lastOrderDate = InventorySQL.GetLastEndDayDocumentDate(clsVariable.DocDBUtil, clsVariable.DocConn, docData.DocumentInventoryID, Nothing)
                         ' Nothing for a Date is its minimum value, meaning the inventory has no
                         ' end-day date, so no date limit applies.
                         If lastOrderDate <> Nothing Then
                             If docData.DocumentDate <= lastOrderDate Then
-                                resultText = LangModule.GetLanguageText(clsVariable, 11, "ไม่สามารถทำการยกเลิกข้อมูลเอกสารนี้ได้ เนื่องจากวันที่ของเอกสารอยู่ก่อนหน้าการทำปรับสต๊อกของคลังสินค้านี้ไปแล้ว")
+                                resultText = POSInventoryLangModule.POSInventoryLangModule.GetLanguageText(clsVariable.dtLangData, clsVariable.DocLangID, 11, "ไม่สามารถทำการยกเลิกข้อมูลเอกสารนี้ได้ เนื่องจากวันที่ของเอกสารอยู่ก่อนหน้าการทำปรับสต๊อกของคลังสินค้านี้ไปแล้ว")
                                 Return False
                             End If
                         End If
@@ -454,7 +453,7 @@ Partial Module DocumentModule
             Case Document_Data.DocumentFormType.Form_PRToRO, Document_Data.DocumentFormType.Form_BillToRO
                 ' Any nonzero receiving staff ID blocks cancellation.
                 If Not (docData.TransferReceiveByStaffID = 0) Then
-                    resultText = LangModule.GetLanguageText(clsVariable, 12, "Can not allow to cancel this document because this document is already recieved.")
+                    resultText = POSInventoryLangModule.POSInventoryLangModule.GetLanguageText(clsVariable.dtLangData, clsVariable.DocLangID, 12, "Can not allow to cancel this document because this document is already recieved.")
                     Return False
                 End If
                 ' Builds the value list "2, 4, 1". Any document of GoToDocumentType matching it
@@ -463,7 +462,7 @@ Partial Module DocumentModule
                 dt = InventorySQL.GetDocumentFromReference(clsVariable.DocDBUtil, clsVariable.DocConn, _
                                   docData.DocumentID, docData.DocumentShopID, docData.GoToDocumentType, strSQL)
                 If dt.Rows.Count > 0 Then
-                    resultText = LangModule.GetLanguageText(clsVariable, 13, "Can not allow to cancel this document because there is document refered from this document.")
+                    resultText = POSInventoryLangModule.POSInventoryLangModule.GetLanguageText(clsVariable.dtLangData, clsVariable.DocLangID, 13, "Can not allow to cancel this document because there is document refered from this document.")
                     Return False
                 End If
         End Select

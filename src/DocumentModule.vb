@@ -282,7 +282,7 @@ Partial Module DocumentModule
             Case 2, 3, 4, 99	'Approve or Cancel
                 useCurrentDocDate = False
             Case Else
-                Select Case docData.DocumentForm()
+                Select Case docData.DocumentForm
                 Case Document_Data.DocumentFormType.Form_CountStockDocument, Document_Data.DocumentFormType.Form_OrderDocument, Document_Data.DocumentFormType.Form_Adjust, Document_Data.DocumentFormType.Form_OrderDocumentFromCompareForm
                     useCurrentDocDate = docData.DocumentTypeProperty.RefreshCurrentStockWhenLoaDocument
                 Case Else

@@ -265,7 +265,7 @@ Module ExportImportForMAC5Module
             ' Each distinct vendor code is searched once, and the result is copied to every
             ' document with the same code. A document with an empty code keeps VendorID 0.
             If iDoc.DocumentNote <> "" And iDoc.VendorID = 0 Then
-                Dim dtVendor As DataTable = SearchVendorByCode(clsVariable.DocDBUtil, clsVariable.DocConn, iDoc.DocumentNote, "", clsVariable.DocLangID)
+                Dim dtVendor As DataTable = InventorySQL.SearchVendorByCode(clsVariable.DocDBUtil, clsVariable.DocConn, iDoc.DocumentNote, "", clsVariable.DocLangID)
                 If dtVendor.Rows.Count = 0 Then
                     resultText = "VendorCode = " & iDoc.DocumentNote & " is not found."
                     Return False
@@ -291,7 +291,7 @@ Module ExportImportForMAC5Module
                 ' The update below fills every line with the same code in all documents, so later
                 ' lines with that code skip the search.
                 If iDocDetail.MaterialID = 0 Then
-                    Dim dtMaterialUnit As DataTable = SearchMaterialAndUnitDataFromMappingTable(clsVariable.DocDBUtil, clsVariable.DocConn, iDocDetail.MaterialCode)
+                    Dim dtMaterialUnit As DataTable = ExportImportMAC5SQL.SearchMaterialAndUnitDataFromMappingTable(clsVariable.DocDBUtil, clsVariable.DocConn, iDocDetail.MaterialCode)
                     If dtMaterialUnit.Rows.Count = 0 Then
                         resultText = "MaterialCode = " & iDocDetail.MaterialCode & " is not found."
                         Return False
@@ -313,7 +313,7 @@ Module ExportImportForMAC5Module
         Dim lastTransferStockDate As Date = Now
         For Each iDoc As Document_Data In importDocList
             If lastDocInvID <> iDoc.DocumentInventoryID Then
-                lastTransferStockDate = GetLastTransferStockOrCountStockDocumentDate(clsVariable.DocDBUtil, clsVariable.DocConn, iDoc.DocumentInventoryID)
+                lastTransferStockDate = InventorySQL.GetLastTransferStockOrCountStockDocumentDate(clsVariable.DocDBUtil, clsVariable.DocConn, iDoc.DocumentInventoryID)
             End If
             ' A receipt dated before the last stock transfer or count of its inventory is refused.
             If iDoc.DocumentDate < lastTransferStockDate Then
@@ -326,7 +326,7 @@ Module ExportImportForMAC5Module
 
 
             'check io document date for disable editing
-            If IsInvoiceRefExist(clsVariable.DocDBUtil, clsVariable.DocConn, iDoc.InvoiceRef, iDoc.DocumentInventoryID, Format(iDoc.DocumentDate, "")) Then
+            If ExportImportMAC5SQL.IsInvoiceRefExist(clsVariable.DocDBUtil, clsVariable.DocConn, iDoc.InvoiceRef, iDoc.DocumentInventoryID, Format(iDoc.DocumentDate, "")) Then
                 resultText = "Document Invoice No. = " & iDoc.InvoiceRef & " is already exist in database."
                 Return False
             End If
@@ -353,7 +353,7 @@ Module ExportImportForMAC5Module
                 docYear = InventorySQL.GetAndUpdateDocumentNumber(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, tmpDoc.DocumentShopID, tmpDoc.DocumentType, tmpDoc.DocumentDate, 0, docRunningNumber, docNumber)
 
                 'add new document
-                sTempSQL = StringForAddNewGroupOfDocument(tmpDoc.DocumentID, tmpDoc.DocumentShopID, tmpDoc.DocumentInventoryID _
+                sTempSQL = InventorySQL.StringForAddNewGroupOfDocument(tmpDoc.DocumentID, tmpDoc.DocumentShopID, tmpDoc.DocumentInventoryID _
                                                , 0, 0, tmpDoc.DocumentType, docRunningNumber, docNumber, docYear, 1 _
                                                , FormatDateForMySQL(tmpDoc.DocumentDate), 0, 0, 0, 0, "", tmpDoc.InvoiceRef, tmpDoc.VendorID _
                                                , tmpDoc.VendorGroupID, tmpDoc.VendorGroupShopID, "NULL", 0, approveDate, ApproveStatus.Approved)
@@ -367,7 +367,7 @@ Module ExportImportForMAC5Module
 
                     tmpDoc_DocDetail.DocumentID = tmpDoc.DocumentID
                     tmpDoc_DocDetail.DocumentShopID = tmpDoc.DocumentShopID
-                    sTempSQL = StringForAddNewDocumentDetail(clsVariable.dtDocDetailField, tmpDoc_DocDetail.DocumentID, tmpDoc_DocDetail.DocumentShopID _
+                    sTempSQL = InventorySQL.StringForAddNewDocumentDetail(clsVariable.dtDocDetailField, tmpDoc_DocDetail.DocumentID, tmpDoc_DocDetail.DocumentShopID _
                                               , tmpDoc_DocDetail.DocDetailID, tmpDoc_DocDetail.MaterialID, tmpDoc_DocDetail.Amount _
                                               , 0, tmpDoc_DocDetail.DiscountAmount _
                                               , tmpDoc_DocDetail.PricePerUnit, 0, 0, tmpDoc_DocDetail.MaterialVAT _
@@ -386,18 +386,18 @@ Module ExportImportForMAC5Module
             If sTempSQL <> "" Then
                 ' Drops the final ", ", so "(a), (b), " becomes "(a), (b)".
                 sTempSQL = Mid(sTempSQL, 1, Len(sTempSQL) - 2)
-                AddGroupOfNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, sTempSQL)
+                InventorySQL.AddGroupOfNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, sTempSQL)
             End If
             'save sql
             sTempSQL = sbDocDetailSQL.ToString
             If sTempSQL <> "" Then
                 sTempSQL = Mid(sTempSQL, 1, Len(sTempSQL) - 2)
-                InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, clsVariable.dtDocDetailField, sTempSQL, False)
+                InventorySQL.InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, clsVariable.dtDocDetailField, sTempSQL, False)
             End If
 
             'approve document
             For Each iAppDoc As Document_Data In importDocList
-                ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, iAppDoc.DocumentID, iAppDoc.DocumentShopID _
+                InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, tmpTrans, iAppDoc.DocumentID, iAppDoc.DocumentShopID _
                                 , FormatDateForMySQL(iAppDoc.DocumentDate), ApproveStatus.Approved, approveDate, clsVariable.HasIsUpdateDocDetailField)
             Next
 

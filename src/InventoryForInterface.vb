@@ -215,7 +215,7 @@ Public Class InventoryForInterface
 
     ''Get Document ID from Max Document ID or From Document by checking IsDocumentOrBatch
     ''IsDocumentOrBatch = 0 => Document, =1 => Batch
-    Private Shared Function GetNewDocumentIDFromMaxDocumentID(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, _
+    Friend Shared Function GetNewDocumentIDFromMaxDocumentID(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, _
                                                               ByVal docShopID As Integer, ByVal headOrBranch As Integer, ByVal isDocOrBatch As Integer) As Integer
         Dim maxDocID, newMaxDocID As Integer
         Dim dtbData As DataTable

@@ -4,7 +4,7 @@ Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 Imports POSTypeClass
 Imports clsGenerateSQLStatment
-Imports Document_Data
+Imports POSInventoryJALLABEXModule.Document_Data
 Imports pRoMiSeProgramProperty
 Imports pRoMiSeUtil
 

@@ -25,7 +25,7 @@ Partial Class InventorySQL
                                             ) As Integer
 
         Dim isSupplierMaterialCode As Boolean = False
-        If POSInventoryJALLABEXModule.DocumentUtil.HasFieldInDataTable(dtDocDetailField, "SupplierMaterialCode") = True Then
+        If DocumentUtil.HasFieldInDataTable(dtDocDetailField, "SupplierMaterialCode") = True Then
             isSupplierMaterialCode = True
         Else
             isSupplierMaterialCode = False

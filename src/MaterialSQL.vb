@@ -9,6 +9,13 @@ Imports POSTypeClass.MaterialConstant
 Imports POSInventoryLangModule.DocumentTypeConstant
 Imports POSInventoryLangModule.DocumentTypeLanguageMgt.DocumentTypeLanguage
 Class MaterialSQL
+    ''' <summary>
+    ''' Outcome of a material search by name or code. NONE (no search) is also passed as the
+    ''' listMaterialBy of ListMaterial, where 0 lists from Materials, not from monthly stock.
+    ''' </summary>
+    Public Enum NameCodeSearchResult
+        NONE = 0
+    End Enum
     Public Shared Function GetGroupOfMaterialIDFromMaterialSelectSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal invID As Integer, _
                                                                          ByVal docTypeID As Integer) As String
         Dim dtbl As DataTable

@@ -10,6 +10,11 @@ Public Enum ExportToMAC5DataType
     RODocument
     FranchiseTransferDocument
     FranchiseRequestDocument
+    RequestDocument
+    RequestFromCFDocument
+    ReceiveDocument
+    ReceiveDirect
+    CombineSaleAndFranchiseTransfer
 End Enum
 Friend Enum StockCountTable
     DailyStock

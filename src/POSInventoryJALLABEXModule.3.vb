@@ -188,7 +188,7 @@ Partial Public Class POSInventoryJALLABEXModule
         End If
 
         'searchDocumentType as document type text such as "1,2,3"
-        documentForm = Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, searchDocumentType)
+        documentForm = Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, searchDocumentType, New DocumentTypeProperty_Data)
 
         ' The integer type is passed to the query as text, so one type ID is sent per call. The
         ' form is looked up from the same ID first.
@@ -333,7 +333,7 @@ Partial Public Class POSInventoryJALLABEXModule
         ' IndexOutOfRangeException before any transfer document is created.
         dt = InventorySQL.GetDocument(clsVariable.DocDBUtil, clsVariable.DocConn, refDocumentID, refDocumentShopID, clsVariable.DocLangID)
 
-        Select Case Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, CInt(dt.Rows(0).Item("DocumentTypeID")))
+        Select Case Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, CInt(dt.Rows(0).Item("DocumentTypeID")), New DocumentTypeProperty_Data)
             Case Document_Data.DocumentFormType.Form_PO
                 ' Only PO and RO references get a non-zero creation type. Any other form passes 0,
                 ' the same value the blank-document overload uses.
@@ -512,7 +512,7 @@ Partial Public Class POSInventoryJALLABEXModule
     End Sub
 
     Public Function Document_GetDocumentTypeForm(ByVal docTypeID As Integer) As Document_Data.DocumentFormType
-        Return Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, docTypeID)
+        Return Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, docTypeID, New DocumentTypeProperty_Data)
     End Function
 
     Public Function Document_IsUseCompareForm(ByVal docTypeID As Integer) As Boolean

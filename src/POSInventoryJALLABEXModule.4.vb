@@ -21,7 +21,7 @@ Partial Public Class POSInventoryJALLABEXModule
                                                 discountAmount As Decimal, discountPercent As Decimal, materialVATType As Integer, ByRef resultText As String) As Boolean
         ' Checked before the transaction opens, so an unknown material changes nothing in the
         ' database or in adjustDocData.
-        Dim dtMaterial As DataTable = GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, materialUnitLargeID, False)
+        Dim dtMaterial As DataTable = MaterialSQL.GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, materialUnitLargeID, False)
         If dtMaterial.Rows.Count = 0 Then
             resultText = "ไม่พบวัตถุดิบที่เลือก"
             Return False
@@ -86,7 +86,7 @@ Partial Public Class POSInventoryJALLABEXModule
             ' per unit, unit and extra fields are copied unchanged.
             If indexInInitialList <> -1 Then
                 'Insert Negative value of initialDocDetailData
-                InsertDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docDetailTrans, clsVariable.dtDocDetailField, _
+                InventorySQL.InsertDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docDetailTrans, clsVariable.dtDocDetailField, _
                                      adjustDocData.DocumentID, adjustDocData.DocumentShopID, adjustToDetailID, _
                                      initialDocDetailData.MaterialID, -initialDocDetailData.Amount, -initialDocDetailData.DiscountPercent, -initialDocDetailData.DiscountAmount, _
                                      initialDocDetailData.PricePerUnit, 0, 0, -initialDocDetailData.MaterialVAT, initialDocDetailData.MaterialVATType, _
@@ -100,14 +100,14 @@ Partial Public Class POSInventoryJALLABEXModule
             ' An amount of zero or less writes no new line, so replacing with zero only cancels
             ' the initial line.
             If addAmount > 0 Then
-                InsertDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docDetailTrans, clsVariable.dtDocDetailField, _
+                InventorySQL.InsertDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docDetailTrans, clsVariable.dtDocDetailField, _
                                      adjustDocData.DocumentID, adjustDocData.DocumentShopID, adjustFromDetailID, _
                                      materialID, addAmount, discountPercent, discountAmount, pricePerUnit, 0, 0, materialVAT, materialVATType, _
                                      materialUnitSmallRatio, materialUnitLargeRatio, materialUnitName, materialUnitSmallAmount, materialNetPrice, _
                                      False, "", 0, 0, 0, 0, 0, 0, 0, _
                                      "", "", "", "", "")
             End If
-            UpdateAdjustLinkInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docDetailTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, _
+            InventorySQL.UpdateAdjustLinkInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docDetailTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, _
                                         linkDetailWithAdjDocDetailIDText, adjustLinkGroup)
             docDetailTrans.Commit()
         Catch ex As Exception
@@ -173,18 +173,18 @@ Partial Public Class POSInventoryJALLABEXModule
             ' Only a new document is numbered and moved out of the temp table. An existing one
             ' only has its header updated.
             If adjustDocData.IsNewDocument Then
-                adjustDocData.DocumentNumber = InsertDocumentHeader(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
+                adjustDocData.DocumentNumber = InventorySQL.InsertDocumentHeader(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
                                                                     adjustDocData.DocumentID, adjustDocData.DocumentShopID, adjustDocData.AdjustDocumentType, documentDate, _
                                                                     clsVariable.DocYearSettingType, clsVariable.DocLangID, True)
 
-                MoveDocDetailFromTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
+                InventorySQL.MoveDocDetailFromTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
                                            clsVariable.dtDocDetailField, adjustDocData.DocumentID, adjustDocData.DocumentShopID)
 
-                UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, 1, currentDateTimeText, clsVariable.DocCurrentStaffData.iStaffID)
+                InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, 1, currentDateTimeText, clsVariable.DocCurrentStaffData.iStaffID)
             End If
 
             ' Runs for both new and existing documents.
-            UpdateRequestOrTransferOrRODocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, docDateForSaveDataText, documentNote, _
+            InventorySQL.UpdateRequestOrTransferOrRODocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, docDateForSaveDataText, documentNote, _
                                                 adjustDocData.DocumentInventoryID, 0, "", 0, _
                                                 clsVariable.DefaultShopVAT, _
                                                 "NULL", currentDateTimeText, clsVariable.DocCurrentStaffData.iStaffID)
@@ -240,12 +240,12 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' create and the adjust number update commit together.
     ''' </summary>
     Public Function NewAdjustDocument(mainDocData As Document_Data, ByRef adjustDocData As AdjustDocument_Data, ByRef resultText As String) As Boolean
-        Dim dtMainDocument As DataTable = GetDocument(clsVariable.DocDBUtil, clsVariable.DocConn, mainDocData.DocumentID, mainDocData.DocumentShopID, clsVariable.DocLangID)
+        Dim dtMainDocument As DataTable = InventorySQL.GetDocument(clsVariable.DocDBUtil, clsVariable.DocConn, mainDocData.DocumentID, mainDocData.DocumentShopID, clsVariable.DocLangID)
 
         Dim oldDocInventoryID As Integer = mainDocData.DocumentInventoryID
         Dim inventoryID As Integer = mainDocData.DocumentInventoryID
 
-        Dim newAdjustNo As Integer = GetNewAdjustNo(clsVariable.DocDBUtil, clsVariable.DocConn, mainDocData.DocumentID, mainDocData.DocumentShopID, _
+        Dim newAdjustNo As Integer = InventorySQL.GetNewAdjustNo(clsVariable.DocDBUtil, clsVariable.DocConn, mainDocData.DocumentID, mainDocData.DocumentShopID, _
                                                     mainDocData.AdjustDocumentType)
 
         Dim dateTimeNowText As String = FormatDateTimeForMySQL(GetServerCurrentDateTime(clsVariable.DocDBUtil, clsVariable.DocConn))
@@ -253,12 +253,12 @@ Partial Public Class POSInventoryJALLABEXModule
         Dim newDocID As Integer
         Dim docTrans As MySql.Data.MySqlClient.MySqlTransaction = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
-            newDocID = GetNewDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.HeadOrBranch, inventoryID)
+            newDocID = POSDBSQLFront.POSDocumentIDSQL.GetNewDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.HeadOrBranch, inventoryID)
 
-            CreateNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.dtDocumentField, newDocID, inventoryID, oldDocInventoryID, oldDocInventoryID, 0, mainDocData.AdjustDocumentType, 0, _
+            InventorySQL.CreateNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.dtDocumentField, newDocID, inventoryID, oldDocInventoryID, oldDocInventoryID, 0, mainDocData.AdjustDocumentType, 0, _
                               mainDocData.DocumentID, mainDocData.DocumentShopID, 0, 0, "", dateTimeNowText, clsVariable.DocCurrentStaffData.iStaffID)
 
-            UpdateAdjustNoInAdjustDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, newDocID, inventoryID, newAdjustNo)
+            InventorySQL.UpdateAdjustNoInAdjustDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, newDocID, inventoryID, newAdjustNo)
 
             docTrans.Commit()
         Catch ex As Exception
@@ -286,15 +286,15 @@ Partial Public Class POSInventoryJALLABEXModule
 
         Select Case cancelAdjustDocData.DocumentStatus
             Case 0
-                ClearTempDoucmentFromDatabase(clsVariable.DocDBUtil, clsVariable.DocConn, cancelAdjustDocData.DocumentID, cancelAdjustDocData.DocumentShopID)
+                InventorySQL.ClearTempDoucmentFromDatabase(clsVariable.DocDBUtil, clsVariable.DocConn, cancelAdjustDocData.DocumentID, cancelAdjustDocData.DocumentShopID)
             Case 1, 2
                 dateTimeNowText = FormatDateTimeForMySQL(GetServerCurrentDateTime(clsVariable.DocDBUtil, clsVariable.DocConn))
                 Dim docTrans As MySql.Data.MySqlClient.MySqlTransaction = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
                 Try
-                    CancelDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, cancelAdjustDocData.DocumentID, cancelAdjustDocData.DocumentShopID, _
+                    InventorySQL.CancelDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, cancelAdjustDocData.DocumentID, cancelAdjustDocData.DocumentShopID, _
                                    clsVariable.DocCurrentStaffData.iStaffID, dateTimeNowText, clsVariable.HasIsUpdateDocDetailField)
 
-                    UpdateNewSendStatus(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, cancelAdjustDocData.DocumentID, cancelAdjustDocData.DocumentShopID, 0)
+                    InventorySQL.UpdateNewSendStatus(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, cancelAdjustDocData.DocumentID, cancelAdjustDocData.DocumentShopID, 0)
 
                     docTrans.Commit()
                 Catch ex As Exception
@@ -319,7 +319,7 @@ Partial Public Class POSInventoryJALLABEXModule
 
         Dim docTrans As MySql.Data.MySqlClient.MySqlTransaction = clsVariable.DocConn.BeginTransaction
         Try
-            UpdateDocumentLockEditDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
+            InventorySQL.UpdateDocumentLockEditDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
                                          docData.DocumentID, docData.DocumentShopID, lockEditDetail, dateTimeNowText, updateStaffID)
 
             docTrans.Commit()
@@ -351,13 +351,13 @@ Partial Public Class POSInventoryJALLABEXModule
         Dim documentDateText As String = FormatDateForMySQL(documentDate)
         Dim trans As MySql.Data.MySqlClient.MySqlTransaction = clsVariable.DocConn.BeginTransaction()
         Try
-            ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, documentDateText, approveStaffID, approveDateText, clsVariable.HasIsUpdateDocDetailField)
+            InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, documentDateText, approveStaffID, approveDateText, clsVariable.HasIsUpdateDocDetailField)
 
             ' Rows with a zero compare amount are removed in the database in the same transaction
             ' as the approval.
-            DeleteZeroCompareAmountMaterialInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, trans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, Document_Data.DocumentFormType.Form_DirectRO, True)
+            InventorySQL.DeleteZeroCompareAmountMaterialInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, trans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, Document_Data.DocumentFormType.Form_DirectRO, True)
 
-            UpdateNewSendStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, 0)
+            InventorySQL.UpdateNewSendStatus(clsVariable.DocDBUtil, clsVariable.DocConn, trans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, 0)
 
             trans.Commit()
         Catch ex As Exception
@@ -428,15 +428,15 @@ Partial Public Class POSInventoryJALLABEXModule
                 Case 0 ' Not Finished
                     ' Builds the text "2, 3, 4".
                     fixingDocumentStatus = 2 & ", " & 3 & ", " & 4
-                    dt = ListInventoryNameNoRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocumentTypeID, startDateText, endDateText, _
+                    dt = InventorySQL.ListInventoryNameNoRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocumentTypeID, startDateText, endDateText, _
                                                             fixingDocumentStatus, requestToInventoryID, True, clsVariable.OrderInventoryBy)
                 Case 2 ' Fixing
                     fixingDocumentStatus = 2
-                    dt = ListInventoryNameNoRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocumentTypeID, startDateText, endDateText, _
+                    dt = InventorySQL.ListInventoryNameNoRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocumentTypeID, startDateText, endDateText, _
                                                             fixingDocumentStatus, requestToInventoryID, False, clsVariable.OrderInventoryBy)
                 Case 3 ' Finished
                     fixingDocumentStatus = 3 & ", " & 4
-                    dt = ListInventoryNameNoRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocumentTypeID, startDateText, endDateText, _
+                    dt = InventorySQL.ListInventoryNameNoRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocumentTypeID, startDateText, endDateText, _
                                                             fixingDocumentStatus, requestToInventoryID, False, clsVariable.OrderInventoryBy)
                 Case Else
                     dt = New DataTable
@@ -473,7 +473,7 @@ Partial Public Class POSInventoryJALLABEXModule
         Dim documentDateText As String = FormatDateForMySQL(transferDocumentDate)
 
         'Always First Create temp table
-        CreateMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+        InventorySQL.CreateMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
 
         Dim docTrans As MySql.Data.MySqlClient.MySqlTransaction = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
@@ -484,32 +484,32 @@ Partial Public Class POSInventoryJALLABEXModule
                 searchDocumentFromResult = searchRequestList(selectIndexInList(selectIndex))
                 ' Each new transfer belongs to the inventory the request was sent to.
                 Dim newDocInventoryID As Integer = searchDocumentFromResult.DocumentToInventoryID
-                Dim newDocID As Integer = GetNewDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.HeadOrBranch, newDocInventoryID)
+                Dim newDocID As Integer = POSDBSQLFront.POSDocumentIDSQL.GetNewDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.HeadOrBranch, newDocInventoryID)
 
-                CreateNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.dtDocumentField, newDocID, newDocInventoryID, searchDocumentFromResult.DocumentToInventoryID, searchDocumentFromResult.DocumentInventoryID, searchDocumentFromResult.DocumentFromInventoryID, _
+                InventorySQL.CreateNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.dtDocumentField, newDocID, newDocInventoryID, searchDocumentFromResult.DocumentToInventoryID, searchDocumentFromResult.DocumentInventoryID, searchDocumentFromResult.DocumentFromInventoryID, _
                                   transferDocumentTypeID, 1, documentDateText, searchDocumentFromResult.DocumentID, searchDocumentFromResult.DocumentShopID, 0, 0, 0, 0, _
                                   "NULL", searchDocumentFromResult.DocumentNote, dateTimeNowText, clsVariable.DocCurrentStaffData.iStaffID)
 
-                InsertDocumentHeader(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
+                InventorySQL.InsertDocumentHeader(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
                                      newDocID, newDocInventoryID, transferDocumentTypeID, transferDocumentDate, _
                                      clsVariable.DocYearSettingType, clsVariable.DocLangID, False)
 
                 ' Marks the source request as referred in the same transaction, so a rollback
                 ' leaves it unreferred.
-                ReferedDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, searchDocumentFromResult.DocumentID, searchDocumentFromResult.DocumentShopID, _
+                InventorySQL.ReferedDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, searchDocumentFromResult.DocumentID, searchDocumentFromResult.DocumentShopID, _
                                 clsVariable.DocCurrentStaffData.iStaffID, 0, dateTimeNowText, clsVariable.HasIsUpdateDocDetailField)
 
 
                 ' Records the pairing of request and new document in the staff's temp table. The
                 ' detail build below reads these rows.
-                InsertDataIntoMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.DocCurrentStaffData.iStaffID, _
+                InventorySQL.InsertDataIntoMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.DocCurrentStaffData.iStaffID, _
                                                               searchDocumentFromResult.DocumentID, searchDocumentFromResult.DocumentShopID, _
                                                               searchDocumentFromResult.DocumentRefID, searchDocumentFromResult.DocumentRefShopID, _
                                                               newDocID, newDocInventoryID, documentDateText)
             Next
             ' Must run after the loop, because it builds the lines for all documents at once from
             ' the temp table.
-            CreateDocDetailBaseOnGroupOfDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.DocCurrentStaffData.iStaffID, False, False)
+            InventorySQL.CreateDocDetailBaseOnGroupOfDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, clsVariable.DocCurrentStaffData.iStaffID, False, False)
 
             docTrans.Commit()
         Catch ex As Exception
@@ -519,11 +519,11 @@ Partial Public Class POSInventoryJALLABEXModule
 
             ' The temp table is created outside the transaction, so it is dropped on both the
             ' failure and success paths.
-            DropMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+            InventorySQL.DropMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
 
             Return False
         End Try
-        DropMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+        InventorySQL.DropMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
 
         resultText = ""
         Return True
@@ -538,13 +538,13 @@ Partial Public Class POSInventoryJALLABEXModule
     Public Function MultipleDocument_CheckMaterialInStockEnoughForTransferDocument(selectIndexInList As Integer(), searchTransferList As List(Of SearchDocumentResult_Data), ByRef dtNotEnoughStockDetail As DataTable) As Boolean
         Dim lastCheckDate As Date = Date.MinValue
 
-        CreateMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
+        InventorySQL.CreateMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
 
         Dim searchDocumentFromResult As SearchDocumentResult_Data
         For selectIndex As Integer = 0 To searchTransferList.Count - 1
             searchDocumentFromResult = searchTransferList(selectIndex)
 
-            InsertDataIntoMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID, _
+            InventorySQL.InsertDataIntoMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID, _
                                                           searchDocumentFromResult.DocumentID, searchDocumentFromResult.DocumentShopID, _
                                                           searchDocumentFromResult.DocumentRefID, searchDocumentFromResult.DocumentRefShopID, _
                                                           0, 0)
@@ -562,7 +562,7 @@ Partial Public Class POSInventoryJALLABEXModule
         Else
             checkDateText = FormatDateForMySQL(lastCheckDate)
         End If
-        Return CheckMaterialInStockAndCalculateAveragePricePerUnitForTransfer(clsVariable.DocDBUtil, clsVariable.DocConn, _
+        Return InventorySQL.CheckMaterialInStockAndCalculateAveragePricePerUnitForTransfer(clsVariable.DocDBUtil, clsVariable.DocConn, _
                                                    0, _
                                                    0, _
                                                    checkDateText, searchDocumentFromResult.DocumentInventoryID, _
@@ -573,7 +573,7 @@ Partial Public Class POSInventoryJALLABEXModule
 #Region "Approve Transfer Document"
     Public Function MultipleDocument_ApproveTransferDocument(selectIndexInList As Integer(), searchTransferList As List(Of SearchDocumentResult_Data), ByRef resultText As String) As Boolean
         ' The overload is given the current staff's ID as the approving staff.
-        Call MultipleDocument_ApproveTransferDocument(selectIndexInList, searchTransferList, clsVariable.DocCurrentStaffData.iStaffID, resultText)
+        Return MultipleDocument_ApproveTransferDocument(selectIndexInList, searchTransferList, clsVariable.DocCurrentStaffData.iStaffID, resultText)
     End Function   'Use for RO too
 
 #End Region

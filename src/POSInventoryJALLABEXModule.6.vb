@@ -389,23 +389,23 @@ Partial Public Class POSInventoryJALLABEXModule
         removeDocIDArray(0) = docID
         Dim removeDocShopIDArray(0) As Integer
         removeDocShopIDArray(0) = docShopID
-        Return RemoveDocumentDataFromBatch(clsVariable, removeDocIDArray, removeDocShopIDArray, docBatchData, resultText)
+        Return DocumentBatchModule.RemoveDocumentDataFromBatch(clsVariable, removeDocIDArray, removeDocShopIDArray, docBatchData, resultText)
     End Function
     ''' <summary>
     ''' docID and docShopID are read as pairs by index, as the single-document overload builds
     ''' them. Keep both arrays the same length.
     ''' </summary>
     Public Function Batch_RemoveDocumentDataFromToBatch(ByVal docID() As Integer, ByVal docShopID() As Integer, ByRef docBatchData As DocumentBatch_Data, ByRef resultText As String) As Boolean
-        Return RemoveDocumentDataFromBatch(clsVariable, docID, docShopID, docBatchData, resultText)
+        Return DocumentBatchModule.RemoveDocumentDataFromBatch(clsVariable, docID, docShopID, docBatchData, resultText)
 
     End Function
     Public Function Batch_RemoveDocumentDataFromToBatch(ByVal removeDocInBatch As DocumentInBatchDetail_Data, ByRef docBatchData As DocumentBatch_Data, ByRef resultText As String) As Boolean
         Dim removeDocInBatchList As New List(Of DocumentInBatchDetail_Data)
         removeDocInBatchList.Add(removeDocInBatch)
-        Return RemoveDocumentDataFromBatch(clsVariable, removeDocInBatchList, docBatchData, resultText)
+        Return DocumentBatchModule.RemoveDocumentDataFromBatch(clsVariable, removeDocInBatchList, docBatchData, resultText)
     End Function
     Public Function Batch_RemoveDocumentDataFromToBatch(ByVal removeDocInBatchList As List(Of DocumentInBatchDetail_Data), ByRef docBatchData As DocumentBatch_Data, ByRef resultText As String) As Boolean
-        Return RemoveDocumentDataFromBatch(clsVariable, removeDocInBatchList, docBatchData, resultText)
+        Return DocumentBatchModule.RemoveDocumentDataFromBatch(clsVariable, removeDocInBatchList, docBatchData, resultText)
     End Function
     ''' <summary>
     ''' The helper takes the inventory as a String, so the integer ID is converted with CStr
@@ -454,7 +454,7 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' The cancelling staff comes from the argument, not from DocCurrentStaffData.
     ''' </summary>
     Public Function Batch_CancelDocumentBatch(ByVal cancelStaffID As Integer, ByRef docBatchData As DocumentBatch_Data, ByRef resultText As String) As Boolean
-        Return CancelBatchAndAllDocumentInBatch(clsVariable, cancelStaffID, docBatchData, resultText)
+        Return DocumentBatchModule.CancelBatchAndAllDocumentInBatch(clsVariable, cancelStaffID, docBatchData, resultText)
     End Function
     Public Function Batch_SearchWorkingBatchForThisStaff(ByVal staffID As Integer, ByVal batchTypeID As Integer, ByRef foundDocumentBatch As Boolean, ByRef docBatchData As DocumentBatch_Data, ByRef resultText As String) As Boolean
         Return SearchWorkingBatchForThisStaff(clsVariable, staffID, batchTypeID, foundDocumentBatch, docBatchData, resultText)

@@ -330,10 +330,10 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' </summary>
     Public Function PrefinishDocument_DeleteDocDetail(ByVal delDocDetailID() As Integer, ByRef prefinishDocData As PrefinishDocument_Data, ByRef resultText As String) As Boolean
         If prefinishDocData.HasOrderAmountPrefinishDocument Then
-            If Not DeleteDocDetail(clsVariable, delDocDetailID, prefinishDocData.OrderAmountForPrefinishDocument, resultText) Then Return False
+            If Not DocumentModule.DeleteDocDetail(clsVariable, delDocDetailID, prefinishDocData.OrderAmountForPrefinishDocument, resultText) Then Return False
         End If
 
-        Return DeleteDocDetail(clsVariable, delDocDetailID, prefinishDocData.PrefinishDocument, resultText)
+        Return DocumentModule.DeleteDocDetail(clsVariable, delDocDetailID, prefinishDocData.PrefinishDocument, resultText)
     End Function
 
     Public Function PrefinishDocument_SaveDocumentDataIntoDB(ByRef prefinishDocData As PrefinishDocument_Data, ByVal inventoryID As Integer, ByVal documentDate As Date, ByVal documentNote As String, ByVal invoiceReference As String, ByRef resultText As String) As Boolean

@@ -142,19 +142,19 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' current staff role and language. This one is the only counter with the third flag set.
     ''' </summary>
     Public Function GetNumberAlertNotApproveStockCountDocument() As Integer
-        Dim dt As DataTable = SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, False, False, True, True)
+        Dim dt As DataTable = InventorySQL.SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, False, False, True, True)
         Return dt.Rows.Count
     End Function
 
     Public Function GetNumberAlertNotApproveDocument() As Integer
         ' Same search as the stock-count counter, with the third flag False.
-        Dim dt As DataTable = SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, False, False, False, True)
+        Dim dt As DataTable = InventorySQL.SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, False, False, False, True)
         Return dt.Rows.Count
     End Function
 
     Public Function GetNumberAlertNotApproveDocumentBatch() As Integer
         ' The second flag is set here, and only in this counter.
-        Dim dt As DataTable = SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, False, True, False, True)
+        Dim dt As DataTable = InventorySQL.SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, False, True, False, True)
         Return dt.Rows.Count
     End Function
 
@@ -172,7 +172,7 @@ Partial Public Class POSInventoryJALLABEXModule
 
     Public Function GetNumberAlertNotReceivePODocument() As Integer
         ' The first flag is set here, and only in this counter.
-        Dim dt As DataTable = SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, True, False, False, True)
+        Dim dt As DataTable = InventorySQL.SearchNotApproveDocumentForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, True, False, False, True)
         Return dt.Rows.Count
     End Function
 
@@ -183,7 +183,7 @@ Partial Public Class POSInventoryJALLABEXModule
     Public Function GetNumberAlertDocumentFromOtherInventory() As Integer
         ' This counter uses a separate search with a single trailing flag, not the
         ' not-approved search above.
-        Dim dt As DataTable = SearchDocumentFromOtherInventoryForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, True)
+        Dim dt As DataTable = InventorySQL.SearchDocumentFromOtherInventoryForAlertBox(clsVariable.DocDBUtil, clsVariable.DocConn, -1, clsVariable.DocCurrentStaffData.iStaffRoleID, clsVariable.DocLangID, True)
         Return dt.Rows.Count
     End Function
 
@@ -199,7 +199,7 @@ Partial Public Class POSInventoryJALLABEXModule
     Public Function CompareDocument_SearchWorkingDocumentForThisStaff(ByVal staffID As Integer, ByVal documentTypeID As Integer, _
                                                              ByRef foundDocument As Boolean, ByRef compareDocData As DocumentWithCompareMaterial_Data, ByRef resultText As String) As Boolean
         Try
-            Dim dt As DataTable = SearchTempDocumentForThisStaff(clsVariable.DocDBUtil, clsVariable.DocConn, documentTypeID, staffID)
+            Dim dt As DataTable = InventorySQL.SearchTempDocumentForThisStaff(clsVariable.DocDBUtil, clsVariable.DocConn, documentTypeID, staffID)
 
             compareDocData = New DocumentWithCompareMaterial_Data
 
@@ -245,7 +245,7 @@ Partial Public Class POSInventoryJALLABEXModule
                                                       ByRef foundDocument As Boolean, ByRef docData As Document_Data, ByRef resultText As String) As Boolean
 
         Try
-            Dim dt As DataTable = SearchTempDocumentForThisStaff(clsVariable.DocDBUtil, clsVariable.DocConn, documentTypeID, staffID)
+            Dim dt As DataTable = InventorySQL.SearchTempDocumentForThisStaff(clsVariable.DocDBUtil, clsVariable.DocConn, documentTypeID, staffID)
 
 
 
@@ -786,7 +786,7 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' of Nothing, so the result is never Nothing.
     ''' </summary>
     Public Function GetMaterialUnitNameDetail(ByVal materialID As Integer, ByVal unitLargeID As Integer) As MaterialUnitForDocDetail_Data
-        Dim dt As DataTable = GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, unitLargeID, True)
+        Dim dt As DataTable = MaterialSQL.GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, unitLargeID, True)
 
         If dt.Rows.Count = 0 Then
             Return MaterialUnitForDocDetail_Data.NewMaterialUnit(-1, "", 1, -1, "", 1, 1, 0, 0, 0, 0, Nothing)
@@ -856,7 +856,7 @@ Partial Public Class POSInventoryJALLABEXModule
                                                     ByVal isGetMaterialDetail As Boolean) As DataTable
         Dim documentTypeForUnitSetting As Integer = DocumentModule.ReturnDocumentTypeForUnitSetting(docForm, docTypeID)
 
-        Return GetMaterialDisplayUnit(clsVariable.DocDBUtil, clsVariable.DocConn, groupOfMaterialID, documentTypeForUnitSetting, _
+        Return DocumentBatchSQL.GetMaterialDisplayUnit(clsVariable.DocDBUtil, clsVariable.DocConn, groupOfMaterialID, documentTypeForUnitSetting, _
                                      isGroupMaterialToOneUnit, isGetMaterialDetail, CStr(clsVariable.DocCurrentStaffData.iStaffID))
     End Function
 

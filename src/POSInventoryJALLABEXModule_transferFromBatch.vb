@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports POSDBSQLFront
 Imports pRoMiSeUtil
 Imports POSMySQL.POSControl
-Imports POSInventorySQL.InventorySQL
+Imports POSInventoryJALLABEXModule.InventorySQL
 Imports POSInventoryLangModule.InventoryLangModule
 Imports CostingControl
 Imports pRoMiSeProgramProperty.pRoMiSeProgramPropertyModule

@@ -33,7 +33,7 @@ Module RequestPrepareBatchModule
         Dim dtResult As DataTable
         ' Only the first linked batch row is used. When no linked prepare batch exists, the
         ' prepare part is left as it is and loading still succeeds.
-        dtResult = GetDocumentBatchFromReference(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocBatchData.RequestBatchData.DocumentBatchID, requestDocBatchData.RequestBatchData.DocumentShopID, _
+        dtResult = DocumentBatchSQL.GetDocumentBatchFromReference(clsVariable.DocDBUtil, clsVariable.DocConn, requestDocBatchData.RequestBatchData.DocumentBatchID, requestDocBatchData.RequestBatchData.DocumentShopID, _
                             requestDocBatchData.PrepareMatrixBatchData.BatchData.BatchType, clsVariable.DocLangID)
         If dtResult.Rows.Count <> 0 Then
             If LoadDocumentBatchDetailMatrixForm(clsVariable, CInt(dtResult.Rows(0)("DocumentBatchID")), CInt(dtResult.Rows(0)("ShopID")), _
@@ -56,7 +56,7 @@ Module RequestPrepareBatchModule
                              ByRef requestBatchData As RequestAndPrepareBatch_Data, ByRef resultText As String) As Boolean
         Try
             Dim dtBatchResult As DataTable
-            dtBatchResult = SearchTempDocumentBatchForThisStaff(clsVariable.DocDBUtil, clsVariable.DocConn, _
+            dtBatchResult = DocumentBatchSQL.SearchTempDocumentBatchForThisStaff(clsVariable.DocDBUtil, clsVariable.DocConn, _
                                                                 requestBatchTypeID, staffID)
             Return InsertSearchResultForSearchWorkingRequestPrepareBatch(clsVariable, dtBatchResult, foundDocumentBatch, requestBatchData, resultText)
         Catch ex As Exception
@@ -76,7 +76,7 @@ Module RequestPrepareBatchModule
                            ByRef requestBatchData As RequestAndPrepareBatch_Data, ByRef resultText As String) As Boolean
         Try
             Dim dtBatchResult As DataTable
-            dtBatchResult = SearchWorkingDocumentBatchForDueDate(clsVariable.DocDBUtil, clsVariable.DocConn, requestBatchTypeID, _
+            dtBatchResult = DocumentBatchSQL.SearchWorkingDocumentBatchForDueDate(clsVariable.DocDBUtil, clsVariable.DocConn, requestBatchTypeID, _
                                                                  batchInvID, FormatDateForMySQL(dueDate))
             Return InsertSearchResultForSearchWorkingRequestPrepareBatch(clsVariable, dtBatchResult, foundDocumentBatch, requestBatchData, resultText)
         Catch ex As Exception
@@ -154,7 +154,7 @@ Module RequestPrepareBatchModule
             'Approve Request
             errorMsg = "Approve Request Document Batch"
             'Update Approve Detial Request Document Batch
-            ApproveDocumentBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+            DocumentBatchSQL.ApproveDocumentBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                  requestPrepareBatchData.RequestBatchData.DocumentBatchID, requestPrepareBatchData.RequestBatchData.DocumentShopID, _
                                  approveDateForLinkText, approveStaffID, approveDateTimeText)
             dbTrans.Commit()
@@ -215,23 +215,23 @@ Module RequestPrepareBatchModule
                 Try
                     'Cancel Prepare Batch
                     If Not (requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID = 0 And requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID = 0) Then
-                        CancelDocumentBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                        DocumentBatchSQL.CancelDocumentBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                             requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID, requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, _
                             cancelStaffID, cancelDateTimeText)
-                        CancelAllDocumentInBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                        DocumentBatchSQL.CancelAllDocumentInBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                             requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID, requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, _
                             cancelStaffID, cancelDateTimeText)
-                        UpdateIsAlreadyCancelDocumentBatchLink(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                        DocumentBatchSQL.UpdateIsAlreadyCancelDocumentBatchLink(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                             requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID, requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, 1)
                     End If
                     'Cancel Request Batch
-                    CancelDocumentBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                    DocumentBatchSQL.CancelDocumentBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                            requestPrepareBatchData.RequestBatchData.DocumentBatchID, requestPrepareBatchData.RequestBatchData.DocumentShopID, _
                            cancelStaffID, cancelDateTimeText)
-                    UpdateIsAlreadyCancelDocumentBatchLink(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                    DocumentBatchSQL.UpdateIsAlreadyCancelDocumentBatchLink(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                         requestPrepareBatchData.RequestBatchData.DocumentBatchID, requestPrepareBatchData.RequestBatchData.DocumentShopID, 1)
                     'Reset Request Document Then Cancel this Batch Back to Current Batch 
-                    ResetRequestDocumentWhenCancelBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                    DocumentBatchSQL.ResetRequestDocumentWhenCancelBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                 requestPrepareBatchData.RequestBatchData.DocumentBatchID, requestPrepareBatchData.RequestBatchData.DocumentShopID, _
                                 cancelStaffID, cancelDateTimeText)
                     dbTrans.Commit()
@@ -343,7 +343,7 @@ Module RequestPrepareBatchModule
         End If
         If clsVariable.SaveDataToLog = True Then
             Dim logText As String = "RequestPrepareBatch_AddDocumentDataInToBatch : Start UpdatePrepareBatchDataFromAddUpdateRequestBatch"
-            InsertDocumentDBLog(clsVariable.DocDBUtil, clsVariable.DocConn, logText)
+            InventorySQL.InsertDocumentDBLog(clsVariable.DocDBUtil, clsVariable.DocConn, logText)
         End If
         Return UpdatePrepareBatchDataFromAddUpdateRequestBatch(clsVariable, updateToInvID, requestBatchData, resultText)
     End Function
@@ -351,14 +351,14 @@ Module RequestPrepareBatchModule
     ''' This adds the locations and materials of the newly added request documents into the prepare
     ''' batch, creating prepare documents where needed, then reloads the prepare matrix.
     ''' </summary>
-    Private Function UpdatePrepareBatchDataFromAddUpdateRequestBatch(ByVal clsVariable As ClassGlobalVariable, _
+    Friend Function UpdatePrepareBatchDataFromAddUpdateRequestBatch(ByVal clsVariable As ClassGlobalVariable, _
                                ByVal addIndexRequestDocInBatch() As Integer, _
                                ByRef requestBatchData As RequestAndPrepareBatch_Data, _
                                ByRef resultText As String) As Boolean
         ' Logging runs only when SaveDataToLog is on.
         If clsVariable.SaveDataToLog = True Then
             Dim logText As String = "UpdatePrepareBatchDataFromAddUpdateRequestBatch : Start Process."
-            InsertDocumentDBLog(clsVariable.DocDBUtil, clsVariable.DocConn, logText)
+            InventorySQL.InsertDocumentDBLog(clsVariable.DocDBUtil, clsVariable.DocConn, logText)
         End If
 
         'Update Prepare Batch Data From Request Batch------------------------------
@@ -403,7 +403,7 @@ Module RequestPrepareBatchModule
             Dim dtInventoryList As DataTable
 
             'Add inv name into prepare data
-            dtInventoryList = GetGroupOfInventoryDetail(clsVariable.DocDBUtil, clsVariable.DocConn, strIN)
+            dtInventoryList = DocumentBatchSQL.GetGroupOfInventoryDetail(clsVariable.DocDBUtil, clsVariable.DocConn, strIN)
 
             'Update invID and InvCode and InvNam into Prepare data
             For j = 0 To dtInventoryList.Rows.Count - 1
@@ -465,7 +465,7 @@ Module RequestPrepareBatchModule
 
         If clsVariable.SaveDataToLog = True Then
             Dim logText As String = "UpdatePrepareBatchDataFromAddUpdateRequestBatch : Finish Update And Start Load Document Batch Detail Matrix Form"
-            InsertDocumentDBLog(clsVariable.DocDBUtil, clsVariable.DocConn, logText)
+            InventorySQL.InsertDocumentDBLog(clsVariable.DocDBUtil, clsVariable.DocConn, logText)
         End If
 
         'Reload Prepare Detail From Database
@@ -530,7 +530,7 @@ Module RequestPrepareBatchModule
             delDate = FormatDateForMySQL(requestBatchData.PrepareMatrixBatchData.BatchData.BatchDate)
 
             '3.2)-------------- Summary Prepare Amount------------------------------------------
-            dtBatchDetail = GetFinishPrepareDocumentNotInBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, requestBatchData.PrepareMatrixBatchData.BatchData.BatchType, requestBatchData.PrepareMatrixBatchData.BatchData.BatchInventoryID, strIN, stdDate, delDate)
+            dtBatchDetail = DocumentBatchSQL.GetFinishPrepareDocumentNotInBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, requestBatchData.PrepareMatrixBatchData.BatchData.BatchType, requestBatchData.PrepareMatrixBatchData.BatchData.BatchInventoryID, strIN, stdDate, delDate)
 
             '3.3)-------------- Create New Prepare Document Detail------------------------------------------
             stdDate = FormatDateForMySQL(requestBatchData.PrepareMatrixBatchData.BatchData.BatchDate)
@@ -579,7 +579,7 @@ Module RequestPrepareBatchModule
                         ' they get N, N+1 and N+2.
                         docIDs = GetNewDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                             clsVariable.HeadOrBranch, requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID)
-                        docNumbers = GetAndUpdateDocumentNumber(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                        docNumbers = InventorySQL.GetAndUpdateDocumentNumber(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                     requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, requestBatchData.PrepareMatrixBatchData.BatchData.BatchType, _
                                                     requestBatchData.PrepareMatrixBatchData.BatchData.BatchDate, 0, pointerDocumentID, addedCount)
                     Else
@@ -589,7 +589,7 @@ Module RequestPrepareBatchModule
                     sumDocDetail.DocumentID = docIDs
                     sumDocDetail.DocumentShopID = requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID
 
-                    sqlText = StringForAddNewGroupOfDocument(sumDocDetail.DocumentID, sumDocDetail.DocumentShopID, _
+                    sqlText = InventorySQL.StringForAddNewGroupOfDocument(sumDocDetail.DocumentID, sumDocDetail.DocumentShopID, _
                         sumDocDetail.DocumentInventoryID, sumDocDetail.DocumentToInventoryID, sumDocDetail.DocumentToInventoryID, _
                         sumDocDetail.DocumentTypeID, pointerDocumentID, addedCount, docNumbers, 1, stdDate, 0, 0, _
                         requestBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID, requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, _
@@ -604,7 +604,7 @@ Module RequestPrepareBatchModule
                     '3.3.1.1.2)---- Set To Link Saying This Prepare Document Was Added-------------------
                     sumDocDetail.DocumentID = CInt(datarows(0)("DocumentID"))
                     sumDocDetail.DocumentShopID = CInt(datarows(0)("ShopID"))
-                    SetPrepareDocumentWhenAddRequestToBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, sumDocDetail.DocumentID, sumDocDetail.DocumentShopID, _
+                    DocumentBatchSQL.SetPrepareDocumentWhenAddRequestToBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, sumDocDetail.DocumentID, sumDocDetail.DocumentShopID, _
                                                                         requestBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID, requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, _
                                                                         stdDate, requestBatchData.RequestBatchData.BatchNote, updateDate, clsVariable.DocCurrentStaffData.iStaffID)
                 End If
@@ -614,10 +614,10 @@ Module RequestPrepareBatchModule
             ' the new documents commit or roll back together.
             If rowCount <> 0 Then
                 '3.3.1.1)-------------- Update Max DocumentID For Each Shop-----------------------------
-                UpdateNextDocumentNumberInMaxDocumentNumber(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                InventorySQL.UpdateNextDocumentNumberInMaxDocumentNumber(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                 requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, requestBatchData.PrepareMatrixBatchData.BatchData.BatchType, requestBatchData.PrepareMatrixBatchData.BatchData.BatchDate, _
                                                 docNumbers, 0)
-                UpdateNextMaxDocumentIDInMaxDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                InventoryForInterface.UpdateNextMaxDocumentIDInMaxDocumentID(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                 docIDs, requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID, 0)
                 'End of  Create add New Product generated SQLAddPrepareDocument ------------------------------------------------------------------
                 sqlText = allSQLPrepareDocument.ToString
@@ -625,7 +625,7 @@ Module RequestPrepareBatchModule
                 logText = "Add Prepare Document By Inventory Into Database"
                 ' All new prepare document headers go in as one grouped insert. The value rows
                 ' were joined with ", ", and the trailing separator was cut off just above.
-                AddGroupOfNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, sqlText)
+                InventorySQL.AddGroupOfNewDocument(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, sqlText)
             End If
         Catch ex As Exception
             resultText = ex.ToString
@@ -659,14 +659,14 @@ Module RequestPrepareBatchModule
         Dim allPrepareDocDetail As DocumentDetail_Data
         Dim addPrepareDetailSQLText As StringBuilder
         Dim prepareDetailSQLText As String
-        CreateTableWhenAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, requestBatchData.RequestBatchData.BatchTransferProperty.GroupMaterialToOneUnitWhenCreatePrepareDocument, tmpTableName)
+        DocumentBatchSQL.CreateTableWhenAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, requestBatchData.RequestBatchData.BatchTransferProperty.GroupMaterialToOneUnitWhenCreatePrepareDocument, tmpTableName)
         For j = 0 To addIndexRequestDocInBatch.Length - 1
             checkRequestDocument = requestBatchData.RequestBatchData.DocumentInBatchList(addIndexRequestDocInBatch(j))
             ' When both DocumentRefID and DocumentShopID are zero, the request document always
             ' goes into the temp table. Otherwise it goes in only if the prepare document it
             ' refers to is not already in the prepare batch list.
             If checkRequestDocument.DocumentRefID = 0 And checkRequestDocument.DocumentShopID = 0 Then
-                InsertDataIntoAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, tmpTableName, _
+                DocumentBatchSQL.InsertDataIntoAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, tmpTableName, _
                                                         checkRequestDocument.DocumentID, checkRequestDocument.DocumentShopID, checkRequestDocument.DocumentInventoryID)
             Else
                 found = False
@@ -678,7 +678,7 @@ Module RequestPrepareBatchModule
                     End If
                 Next
                 If found = False Then
-                    InsertDataIntoAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, tmpTableName, _
+                    DocumentBatchSQL.InsertDataIntoAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, tmpTableName, _
                                                         checkRequestDocument.DocumentID, checkRequestDocument.DocumentShopID, checkRequestDocument.DocumentInventoryID)
                 End If
             End If
@@ -686,7 +686,7 @@ Module RequestPrepareBatchModule
 
         'Summary Material from Request And Current Prepare Document Detail--------------------------------------------
         dtMaterialBatchNameDiplayUnit = New DataTable
-        dtUnitSummary = SummaryMaterialWhenAddRequestDocumentForRefreshPrepareBatch( _
+        dtUnitSummary = DocumentBatchSQL.SummaryMaterialWhenAddRequestDocumentForRefreshPrepareBatch( _
             clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
             requestBatchData.RequestBatchData.BatchTransferProperty.GroupMaterialToOneUnitWhenCreatePrepareDocument, tmpTableName, dtMaterialBatchNameDiplayUnit)
         ' When materials are grouped to one unit, matching uses MaterialID only, and no current
@@ -695,7 +695,7 @@ Module RequestPrepareBatchModule
         If requestBatchData.RequestBatchData.BatchTransferProperty.GroupMaterialToOneUnitWhenCreatePrepareDocument = True Then
             dtMaterialIDAndUnitIDFromDocumentInBatch = New DataTable
         Else
-            dtMaterialIDAndUnitIDFromDocumentInBatch = GetCurrentMaterialAndUnitIDFromDocumentInBatch(clsVariable.DocDBUtil, _
+            dtMaterialIDAndUnitIDFromDocumentInBatch = DocumentBatchSQL.GetCurrentMaterialAndUnitIDFromDocumentInBatch(clsVariable.DocDBUtil, _
                                                  clsVariable.DocConn, requestBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID, requestBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID)
         End If
 
@@ -720,7 +720,7 @@ Module RequestPrepareBatchModule
             ' i is reused here to hold the document type used for unit settings. It is not a row
             ' index in this step.
             i = DocumentModule.ReturnDocumentTypeForUnitSetting(requestBatchData.PrepareMatrixBatchData.BatchData.BatchForm, requestBatchData.PrepareMatrixBatchData.BatchData.BatchType)
-            dtMaterialBatchNameDiplayUnit = GetMaterialDisplayUnit(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, materialIDNotFoundWhenSearchDisplayUnit, _
+            dtMaterialBatchNameDiplayUnit = DocumentBatchSQL.GetMaterialDisplayUnit(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, materialIDNotFoundWhenSearchDisplayUnit, _
                                                                    i, requestBatchData.RequestBatchData.BatchTransferProperty.GroupMaterialToOneUnitWhenCreatePrepareDocument, True, tmpTableName)
         Else
             dtMaterialBatchNameDiplayUnit = New DataTable
@@ -826,14 +826,14 @@ Module RequestPrepareBatchModule
                                     docDetail.UnitSmallID = inMatrix.MaterialData.UnitSmallID
                                     docDetail.UnitName = inMatrix.MaterialData.UnitLargeName
                                     'update Prepare Data
-                                    UpdateDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                                    InventorySQL.UpdateDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                             clsVariable.dtDocDetailField, docInBatch.DocumentID, docInBatch.DocumentShopID, docDetail.DocDetailID, _
                                                             docDetail.MaterialID, docDetail.Amount, 0, 0, 0, 0, 0, 0, _
                                                             inMatrix.MaterialData.MaterialTaxType, docDetail.UnitSmallID, docDetail.UnitID, docDetail.UnitName, docDetail.UnitSmallAmount, 0, docDetail.SupplierMaterialCode, _
                                                             docDetail.DeliveryCost, docDetail.DeliveryCost2, docDetail.ExtraValue1, docDetail.ExtraValue2, docDetail.ExtraValue3, docDetail.ExtraValue4, docDetail.ExtraValue5, docDetail.ExtraText1, docDetail.ExtraText2, docDetail.ExtraText3, docDetail.ExtraText4, docDetail.ExtraText5, False)
                                     'update Request Small Amount in DocDetail because in virtual prepare we not update request amount
                                     docDetail.RequestSmallAmount = CDec(docDetail.RequestSmallAmount + datarows(0)("MaterialSmallAmount"))
-                                    UpdateCompareSmallAmountInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                                    InventorySQL.UpdateCompareSmallAmountInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                                docInBatch.DocumentID, docInBatch.DocumentShopID, docDetail.DocDetailID, _
                                                                requestBatchData.PrepareMatrixBatchData.BatchData.BatchForm, docDetail.RequestSmallAmount)
                                 End If
@@ -873,7 +873,7 @@ Module RequestPrepareBatchModule
                         allPrepareDocDetail.DocumentShopID = docInBatch.DocumentShopID
                         allPrepareDocDetail.DocDetailID = docInBatch.GetMaxDocDetailID
 
-                        prepareDetailSQLText = StringForAddNewDocumentDetail(clsVariable.dtDocDetailField, allPrepareDocDetail.DocumentID, allPrepareDocDetail.DocumentShopID, _
+                        prepareDetailSQLText = InventorySQL.StringForAddNewDocumentDetail(clsVariable.dtDocDetailField, allPrepareDocDetail.DocumentID, allPrepareDocDetail.DocumentShopID, _
                                 allPrepareDocDetail.DocDetailID, allPrepareDocDetail.MaterialID, allPrepareDocDetail.Amount, 0, 0, _
                                 0, 0, 0, 0, allPrepareDocDetail.MaterialVATType, allPrepareDocDetail.UnitSmallID, allPrepareDocDetail.UnitID, allPrepareDocDetail.UnitName, _
                                 allPrepareDocDetail.UnitSmallAmount, 0, allPrepareDocDetail.RequestSmallAmount, 0, 0, 0, 1, _
@@ -887,13 +887,13 @@ Module RequestPrepareBatchModule
                 ' built for this document. The trailing ", " is cut off first.
                 If prepareDetailSQLText <> "" Then
                     prepareDetailSQLText = Mid(prepareDetailSQLText, 1, Len(prepareDetailSQLText) - 2)
-                    InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtDocDetailField, prepareDetailSQLText, False)
+                    InventorySQL.InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtDocDetailField, prepareDetailSQLText, False)
                 End If
             End If
         Next
 
         ' The temp table is dropped inside the same transaction that created and filled it.
-        DropTableWhenAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, tmpTableName)
+        DocumentBatchSQL.DropTableWhenAddRequestDocumentForRefreshPrepareBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, tmpTableName)
     End Sub
 
 
@@ -957,12 +957,12 @@ Module RequestPrepareBatchModule
         errorMsg = "Get List Of Remove MaterialID From RemoveDocument From Batch"
         Dim dtRemoveInvID As New DataTable
         ' This collects the materials and inventories used by the documents being removed.
-        Dim dtRemoveMaterialID As DataTable = GetListOfMaterialIDAndInvIDFromDocment(clsVariable.DocDBUtil, clsVariable.DocConn, removeRequestDocID, removeRequestDocShopID, _
+        Dim dtRemoveMaterialID As DataTable = DocumentBatchSQL.GetListOfMaterialIDAndInvIDFromDocment(clsVariable.DocDBUtil, clsVariable.DocConn, removeRequestDocID, removeRequestDocShopID, _
                                                                                 clsVariable.DocCurrentStaffData.iStaffID, True, False, dtRemoveInvID)
 
         'Find all MaterialID that do not in Request Document Batch from Current Batch Detail Form -----------------------------------
         errorMsg = "Get List Of MaterialID From Request Batch"
-        Dim dtMaterialID As DataTable = GetListOfMaterialIDFromDocumentInBatch(clsVariable.DocDBUtil, clsVariable.DocConn, _
+        Dim dtMaterialID As DataTable = DocumentBatchSQL.GetListOfMaterialIDFromDocumentInBatch(clsVariable.DocDBUtil, clsVariable.DocConn, _
                                                                                requestBatchData.RequestBatchData.DocumentBatchID, requestBatchData.RequestBatchData.DocumentShopID, requestBatchData.RequestBatchData.BatchType)
         errorMsg = "Get List of Material that will not be in Current Request Batch"
 
@@ -1016,7 +1016,7 @@ Module RequestPrepareBatchModule
                 For i = 0 To allRemoveInvID.Length - 1
                     For Each docInBatch As DocumentInBatchDetail_Data In requestBatchData.PrepareMatrixBatchData.BatchData.DocumentInBatchList
                         If docInBatch.DocumentToInventoryID = allRemoveInvID(i) Then
-                            ResetPrepareDocumentWhenRemoveRequestFromBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                            DocumentBatchSQL.ResetPrepareDocumentWhenRemoveRequestFromBatch(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                 docInBatch.DocumentID, docInBatch.DocumentShopID, updateDateTime, clsVariable.DocCurrentStaffData.iStaffID)
                             'Remove docInBatch from Memory when change Prepare case to Confirmed case that will not be matched anymore.
                             requestBatchData.PrepareMatrixBatchData.BatchData.DocumentInBatchList.Remove(docInBatch)
@@ -1054,7 +1054,7 @@ Module RequestPrepareBatchModule
                 errorMsg = "Remove Material From All Prepare Document In Batch"
                 ' Removed materials are deleted from every prepare document still in the batch.
                 For Each docInBatch As DocumentInBatchDetail_Data In requestBatchData.PrepareMatrixBatchData.BatchData.DocumentInBatchList
-                    DeleteDocumentDetailFromMaterial(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
+                    InventorySQL.DeleteDocumentDetailFromMaterial(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, _
                                                      docInBatch.DocumentID, docInBatch.DocumentShopID, allRemoveMaterialID, False)
                 Next
                 dbTrans.Commit()

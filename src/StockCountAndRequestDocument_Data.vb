@@ -194,6 +194,10 @@ Public Class AccountForPrintCompanyAddress_Data
         FromDeliveryInCompanyProfile = 1
         FromAccountData = 2
         FromSelectAddressFromOwnInventory = 3
+        ' Names the account list uses for the sources above.
+        CompanyProfile = FromDeliveryInCompanyProfile
+        Account = FromAccountData
+        AccountTwoAddress = FromSelectAddressFromOwnInventory
     End Enum
 
     Public AccountID As Integer

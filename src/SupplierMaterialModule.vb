@@ -189,7 +189,7 @@ Module SupplierMaterialModule
                     If mySQLsup <> "" Then
                         ' Every appended value ends with ", ", so the last two characters are cut
                         ' before the text is passed on as one multi-row insert.
-                        InsertGroupOfSupplierMaterialCode(clsVariable.DocDBUtil, clsVariable.DocConn, sqlTrans, Mid(mySQLsup, 1, Len(mySQLsup) - 2))
+                        MappingSuppilerCodeSQL.InsertGroupOfSupplierMaterialCode(clsVariable.DocDBUtil, clsVariable.DocConn, sqlTrans, Mid(mySQLsup, 1, Len(mySQLsup) - 2))
                     End If
 
                     strSQLsup = New StringBuilder

@@ -13,7 +13,7 @@ Module TemplateModule
                                                 , ByVal oldTempID As Integer, ByVal oldTempShopID As Integer _
                                                 , ByVal listDocDetail As Boolean, ByRef docTempData As DocumentTemplate_Data _
                                                 , ByRef resultText As String) As Boolean
-        Dim dt As DataTable = GetTemplateData(clsVariable.DocDBUtil, clsVariable.DocConn, tempID, tempShopID, clsVariable.DocLangID)
+        Dim dt As DataTable = TemplateSQL.GetTemplateData(clsVariable.DocDBUtil, clsVariable.DocConn, tempID, tempShopID, clsVariable.DocLangID)
         docTempData = New DocumentTemplate_Data
         If dt.Rows.Count = 0 Then
             docTempData.TemplateID = -1
@@ -54,7 +54,7 @@ Module TemplateModule
         ' A VendorID of 0 means no vendor. A vendor ID that no longer resolves is reset to 0, and
         ' the vendor group and shop are left unset.
         If docTempData.VendorID <> 0 Then
-            Dim dtVendor As DataTable = GetVendorDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docTempData.VendorID, clsVariable.DocLangID)
+            Dim dtVendor As DataTable = InventorySQL.GetVendorDetail(clsVariable.DocDBUtil, clsVariable.DocConn, docTempData.VendorID, clsVariable.DocLangID)
             If dtVendor.Rows.Count = 0 Then
                 docTempData.VendorID = 0
             Else
@@ -128,8 +128,8 @@ Module TemplateModule
                                              , ByRef docTempData As DocumentTemplate_Data _
                                              , ByRef resultText As String) As Boolean
         ' Runs before the read, so rows it removes never reach TemplateDetailList.
-        RemoveDeletedMaterialInTemplateDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, tempID, tempShopID)
-        Dim dt As DataTable = GetTemplateDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, tempID, tempShopID)
+        TemplateSQL.RemoveDeletedMaterialInTemplateDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, tempID, tempShopID)
+        Dim dt As DataTable = TemplateSQL.GetTemplateDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, tempID, tempShopID)
         SetAdditionalColumnInDocDetailDataTable(clsVariable, True, dt)
 
         docTempData.TemplateDetailList.Clear()
@@ -269,7 +269,7 @@ Module TemplateModule
                                              , ByVal extraText1 As String, ByVal extraText2 As String, ByVal extraText3 As String, ByVal extraText4 As String, ByVal extraText5 As String _
                                              , ByRef resultText As String) As Boolean
 
-        Dim dt As DataTable = GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn _
+        Dim dt As DataTable = MaterialSQL.GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn _
                                                             , materialID, materialUnitLargeID, False)
         ' An unknown material or unit fails before anything is written.
         If dt.Rows.Count = 0 Then
@@ -313,7 +313,7 @@ Module TemplateModule
         dbTrans = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
             If indexInList = -1 Then
-                InsertTemplateDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+                TemplateSQL.InsertTemplateDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                                    , clsVariable.dtTemplateDetailField, docTempData.TemplateID, docTempData.TemplateShopID _
                                    , docDetailID, templateDetailOrdering, materialID, addAmount _
                                    , discountPercent, discountAmount, pricePerUnit _
@@ -321,7 +321,7 @@ Module TemplateModule
                                    , materialVATType, unitSmallID, unitID, unitName, unitSmallAmount, productNetPrice _
                                    , supplierMaterialCode, deliveryCost, deliveryCost2, extraValue1, extraValue2, extraValue3, extraValue4, extraValue5, extraText1, extraText2, extraText3, extraText4, extraText5, strErr)
             Else
-                UpdateTemplateDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+                TemplateSQL.UpdateTemplateDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                                    , clsVariable.dtTemplateDetailField, docTempData.TemplateID, docTempData.TemplateShopID _
                                    , docDetailID, templateDetailOrdering, materialID, addAmount _
                                    , discountPercent, discountAmount, pricePerUnit _
@@ -388,7 +388,7 @@ Module TemplateModule
         Dim dbTrans As MySql.Data.MySqlClient.MySqlTransaction
         dbTrans = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
-            DeleteTemplateDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, docTempData.TemplateID, docTempData.TemplateShopID, docDetailMatIDList)
+            TemplateSQL.DeleteTemplateDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, docTempData.TemplateID, docTempData.TemplateShopID, docDetailMatIDList)
             dbTrans.Commit()
         Catch ex As Exception
             resultText = ex.ToString
@@ -419,7 +419,7 @@ Module TemplateModule
                                             , ByVal searchDocumentType As Integer, ByVal searchFromDate As Date, ByVal searchToDate As Date _
                                             , ByVal searchForInvID As Integer, ByVal templateStatus As Integer) As List(Of SearchTemplateResult_Data)
         Dim resultList As New List(Of SearchTemplateResult_Data)
-        Dim dt As DataTable = SearchDocumentTemplate(clsVariable.DocDBUtil, clsVariable.DocConn _
+        Dim dt As DataTable = TemplateSQL.SearchDocumentTemplate(clsVariable.DocDBUtil, clsVariable.DocConn _
                                         , searchDocumentType, searchFromDate, searchToDate, searchForInvID, templateStatus, clsVariable.DocLangID)
 
         resultList = New List(Of SearchTemplateResult_Data)
@@ -489,7 +489,7 @@ Module TemplateModule
             tempID = GetNewTemplateID(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.HeadOrBranch, clsVariable.DefaultDocShopID)
             ' The new template is copied from baseOnTempID/baseOnTempShopID under the new code,
             ' name and note, and is created under DefaultDocShopID.
-            SaveAsNewTemplate(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+            TemplateSQL.SaveAsNewTemplate(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                             , clsVariable.dtTemplateDetailField, tempID, clsVariable.DefaultDocShopID _
                             , documentTypeID, newTempCode, newTempName, newTempNote _
                             , baseOnTempID, baseOnTempShopID _
@@ -504,6 +504,35 @@ Module TemplateModule
         Return LoadTemplateAndItDetail(clsVariable, tempID, clsVariable.DefaultDocShopID, -1, -1, True, docTempData, resultText)
     End Function
 
+    ''' <summary>
+    ''' The next TemplateID of templateShopID, numbered as InventoryForInterface numbers document
+    ''' IDs: for shop 1 the highest ID plus one; for another shop the head office (headOrBranch 0)
+    ''' takes the IDs from 500000 up and a branch (or an unknown installation) those below 500000,
+    ''' so templates made at both places for one shop never share an ID. An empty range starts at
+    ''' 500000 or 1. Call it inside the Serializable transaction that inserts the template.
+    ''' </summary>
+    Friend Function GetNewTemplateID(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction _
+                                     , ByVal headOrBranch As Integer, ByVal templateShopID As Integer) As Integer
+        Const avgMaxTemplateID As Integer = 500000
+        Dim strSQL As String = "Select Max(TemplateID) From DocumentTemplate Where TemplateShopID = @shopID"
+        Dim firstTemplateID As Integer = 1
+        If templateShopID <> 1 Then
+            If headOrBranch = 0 Then
+                strSQL &= " AND TemplateID >= @avgMaxID"
+                firstTemplateID = avgMaxTemplateID
+            Else
+                strSQL &= " AND TemplateID < @avgMaxID"
+            End If
+        End If
+        Using cmd As New MySql.Data.MySqlClient.MySqlCommand(strSQL, objCnn, objTrans)
+            cmd.Parameters.AddWithValue("@shopID", templateShopID)
+            cmd.Parameters.AddWithValue("@avgMaxID", avgMaxTemplateID)
+            Dim maxTemplateID As Object = cmd.ExecuteScalar()
+            If IsDBNull(maxTemplateID) Then Return firstTemplateID
+            Return CInt(maxTemplateID) + 1
+        End Using
+    End Function
+
     Friend Function CheckValidTemplateDataForSave(ByVal clsVariable As ClassGlobalVariable _
                                                   , ByVal docTempData As DocumentTemplate_Data _
                                                   , ByVal newTemplateCode As String _
@@ -514,7 +543,7 @@ Module TemplateModule
             resultText = ""
             Return True
         End If
-        If IsTemplateCodeExist(clsVariable.DocDBUtil, clsVariable.DocConn, newTemplateCode, docTempData.TemplateID, docTempData.TemplateShopID) = True Then
+        If TemplateSQL.IsTemplateCodeExist(clsVariable.DocDBUtil, clsVariable.DocConn, newTemplateCode, docTempData.TemplateID, docTempData.TemplateShopID) = True Then
             resultText = GetLanguageText(clsVariable.dtLangData, clsVariable.DocLangID, 16, "Template code is already exists.")
             Return False
         End If
@@ -537,7 +566,7 @@ Module TemplateModule
         Dim dbTrans As MySql.Data.MySqlClient.MySqlTransaction
         dbTrans = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
-            UpdateTemplate(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+            TemplateSQL.UpdateTemplate(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                            , docTempData.TemplateID, docTempData.TemplateShopID _
                            , tempCode, tempName, vendorID, defaultTaxType, fromDate, toDate, tempNote, updateDateText, clsVariable.DocCurrentStaffData.iStaffID)
             dbTrans.Commit()
@@ -569,7 +598,7 @@ Module TemplateModule
         Dim dbTrans As MySql.Data.MySqlClient.MySqlTransaction
         dbTrans = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
-            UpdateTemplateLockEditProperty(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtTemplateField _
+            TemplateSQL.UpdateTemplateLockEditProperty(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtTemplateField _
                                            , docTempData.TemplateID, docTempData.TemplateShopID, lockEditAmount, lockEditPrice, lockEditVATType, lockAddNewNewDocDetail _
                                            , clsVariable.DocCurrentStaffData.iStaffID)
             dbTrans.Commit()
@@ -871,7 +900,7 @@ Module TemplateModule
                 materialTaxType = dtMaterialFromTemplate(rowIdx).Item("ProductTaxType")
             End If
 
-            Dim strData As String = StringForAddNewDocumentDetail(clsVariable.dtDocDetailField _
+            Dim strData As String = InventorySQL.StringForAddNewDocumentDetail(clsVariable.dtDocDetailField _
                                                     , docID, docShopID, docDetailOrdering _
                                                     , dtMaterialFromTemplate.Rows(rowIdx).Item("ProductID") _
                                                     , dtMaterialFromTemplate.Rows(rowIdx).Item("ProductAmount") _
@@ -914,15 +943,15 @@ Module TemplateModule
         Dim strErr As String = strDocDetail.ToString
         If strErr <> "" Then
             strErr = Mid(strErr, 1, Len(strErr) - 2)
-            InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtDocDetailField, strErr, True)
+            InventorySQL.InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtDocDetailField, strErr, True)
         End If
 
         ' docRefForm is used only here, to update the compare amounts for documents built from a
         ' reference document.
         If isFromReferenceDocument = True Then
-            UpdateCompareSmallAmountInDocDetailWhenApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+            InventorySQL.UpdateCompareSmallAmountInDocDetailWhenApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                                                  , docID, docShopID, True, docRefForm)
-            UpdateDefaultInCompareInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+            InventorySQL.UpdateDefaultInCompareInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                                                  , docID, docShopID, -1, 1, True)
         End If
     End Sub
@@ -957,7 +986,7 @@ Module TemplateModule
         Dim dbTrans As MySql.Data.MySqlClient.MySqlTransaction
         dbTrans = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
-            DeleteAndInsertTemplateShopLink(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
+            TemplateSQL.DeleteAndInsertTemplateShopLink(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans _
                                             , templateID, templateShopID, tempIDList)
             dbTrans.Commit()
         Catch ex As Exception
