@@ -118,10 +118,6 @@ Partial Module DocumentModule
                                          , ByVal extraValue1 As Decimal, ByVal extraValue2 As Decimal, ByVal extraValue3 As Decimal, ByVal extraValue4 As Decimal, ByVal extraValue5 As Decimal _
                                          , ByVal extraText1 As String, ByVal extraText2 As String, ByVal extraText3 As String, ByVal extraText4 As String, ByVal extraText5 As String _
                                          , ByRef resultText As String) As Boolean
-        If indexInList < -1 Or indexInList >= docData.DocDetailList.Count Then
-            resultText = "ไม่พบรายการที่เลือกในเอกสาร"
-            Return False
-        End If
         Dim dt As DataTable = MaterialSQL.GetMaterialDetailAndUnitRatio(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, materialUnitLargeID, False)
         ' An unknown material or unit fails before anything is written.
         If dt.Rows.Count = 0 Then

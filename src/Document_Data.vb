@@ -217,6 +217,7 @@ End Module
         Form_ReceiveProcess = Form_ROPO
         Form_PrepareProduct = Form_PrepareMaterial
         ReturnForm = Form_ReturnToVendor
+        ImportForm = Form_DirectRO
         ' Forms this engine never gives a document; from 100 so that none equals a form above or a DocumentTypeID.
         Form_DR = 100
         Form_PRWithNet = 101
@@ -289,7 +290,6 @@ End Module
         AddDocDetailIn = 168
         EditDocDetailIn = 169
         AddDocDetailBe = 170
-        ImportForm = 171
         WithVendorForm = 172
         WithCustomerForm = 173
     End Enum

@@ -37,7 +37,7 @@ Public Class InventoryForInterface
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
         ''Insert DocumentYear, DocumentMonth and DocumentNumber to Document
-        InsertDocumentHeader(dbUtil, objCnn, objTrans, newDocID, docShopID, docTypeID, docDate, 1, 2)
+        InsertDocumentHeader(dbUtil, objCnn, objTrans, newDocID, docShopID, docTypeID, docDate.Trim("'"c), 1, 2)
 
         Return newDocID
     End Function

@@ -254,9 +254,10 @@ Partial Friend Class InventorySQL
     ''' </summary>
     Public Shared Function GetVendorDetail(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal vendorID As Integer, ByVal langID As Integer) As DataTable
         Dim strSQL As String = _
-                " Select vg.VendorGroupCode, vg.VendorGroupName, v.*, p.ProvinceName " & _
+                " Select vg.VendorGroupCode, vg.VendorGroupName, v.*, p.ProvinceName, pl.ProductLevelName as VendorShopName " & _
                 " From VendorGroup vg, Vendors v LEFT OUTER JOIN Provinces p" & _
                 "   ON p.ProvinceID = v.VendorProvince AND p.LangID = " & langID & _
+                "  LEFT OUTER JOIN ProductLevel pl ON pl.ProductLevelID = v.ShopID " & _
                 " Where v.VendorID = " & vendorID & " AND v.VendorGroupID = vg.VendorGroupID AND" & _
                     " v.ShopID = vg.ShopID "
         Dim vendorTable As DataTable = dbUtil.List(strSQL, objCnn)

@@ -72,7 +72,7 @@ Partial Friend Class InventorySQL
 		 	" inv.InventoryName as ToInventoryName, d.ReceiveBy, d.DocumentTypeID, d.ProductLevelID, d2.ToInvID, " & _
 		  " d.DocumentIDRef, d.DocIDRefShopID, d2.DocumentStatus as DocRefStatus, d2.DueDate, d2.VendorID, d2.VendorGroupID, d2.VendorShopID, " & _
 		  		" dp.TemplateCode, dpRef.TemplateCode as RefTemplateCode" & _
-		 " From Document d, DocumentType dt, ProductLevel p, DocumentMultipleLink dm, Document d2, InventoryView inv " & _
+		 " From (Document d, DocumentType dt, ProductLevel p, DocumentMultipleLink dm, Document d2, InventoryView inv) " & _
 				" LEFT OUTER JOIN DocumentTemplate dp ON d.FromTemplateID = dp.TemplateID AND d.FromTemplateShopID = dp.TemplateShopID " & _
 				" LEFT OUTER JOIN DocumentTemplate dpRef ON d2.FromTemplateID = dpRef.TemplateID AND d2.FromTemplateShopID = dpRef.TemplateShopID" & _
 		 " Where d.DocumentTypeID = " & stockCountDocType & _

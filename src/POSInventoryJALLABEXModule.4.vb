@@ -566,7 +566,7 @@ Partial Public Class POSInventoryJALLABEXModule
                                                    0, _
                                                    0, _
                                                    checkDateText, searchDocumentFromResult.DocumentInventoryID, _
-                                                   clsVariable.DocCurrentStaffData.iStaffID, False, False, True, dtNotEnoughStockDetail)
+                                                   clsVariable.DocCurrentStaffData.iStaffID, True, False, True, dtNotEnoughStockDetail)
     End Function   'Use for RO too
 #End Region
 

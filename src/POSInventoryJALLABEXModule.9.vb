@@ -182,11 +182,11 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' released while the other is skipped.
     ''' </summary>
     Public Function StockCountAndRequest_ExitDocument(ByRef stockCountRequestDocData As StockCountAndRequestDocument_Data) As Boolean
-        If stockCountRequestDocData.StockCountDocumentData.DocumentBatchID > 0 And stockCountRequestDocData.StockCountDocumentData.DocumentShopID > 0 Then
+        If stockCountRequestDocData.StockCountDocumentData.DocumentID > 0 And stockCountRequestDocData.StockCountDocumentData.DocumentShopID > 0 Then
             stockCountRequestDocData.StockCountDocumentData.SetUpdateDateForThisDocument(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
             ReleaseCurrentAccessStaff(clsVariable, stockCountRequestDocData.StockCountDocumentData.DocumentID, stockCountRequestDocData.StockCountDocumentData.DocumentShopID)
         End If
-        If stockCountRequestDocData.RequestDocumentData.DocumentBatchID > 0 And stockCountRequestDocData.RequestDocumentData.DocumentShopID > 0 Then
+        If stockCountRequestDocData.RequestDocumentData.DocumentID > 0 And stockCountRequestDocData.RequestDocumentData.DocumentShopID > 0 Then
             stockCountRequestDocData.RequestDocumentData.SetUpdateDateForThisDocument(clsVariable.DocDBUtil, clsVariable.DocConn, clsVariable.DocCurrentStaffData.iStaffID)
             ReleaseCurrentAccessStaff(clsVariable, stockCountRequestDocData.RequestDocumentData.DocumentID, stockCountRequestDocData.RequestDocumentData.DocumentShopID)
         End If

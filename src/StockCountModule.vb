@@ -342,8 +342,12 @@ Module StockCountModule
         End If
 
         Dim stockAmount(materialID.Count - 1) As Decimal
-        Return CreateStockCountDocument(clsVariable, stockCountDocType, inventoryID, documentDate, materialID.ToArray, stockAmount, _
-                                        currentAmount.ToArray, unitLargeID.ToArray, True, resultText)
+        Dim docData As Document_Data = Nothing
+        If CreateStockCountDocument(clsVariable, stockCountDocType, inventoryID, documentDate, materialID.ToArray, stockAmount, _
+                                    currentAmount.ToArray, unitLargeID.ToArray, docData, resultText) = False Then
+            Return False
+        End If
+        Return ApproveCreatedStockCountDocument(clsVariable, docData, resultText)
     End Function
 
     ''' <summary>
@@ -354,10 +358,17 @@ Module StockCountModule
     ''' </summary>
     Friend Function AutoForwardStockCount(ByVal clsVariable As ClassGlobalVariable, ByVal documentDate As Date, ByVal inventoryID As Integer, _
                                           ByVal approveStockCountDocument As Boolean, ByRef resultText As String) As Boolean
-        Dim createCount As Integer = 0
-        For Each countLevel As POSTypeClass.Unit_Data.StandardUnitLevel In New POSTypeClass.Unit_Data.StandardUnitLevel() {POSTypeClass.Unit_Data.StandardUnitLevel.Day, POSTypeClass.Unit_Data.StandardUnitLevel.Week}
-            If CanCountStock(clsVariable, documentDate, inventoryID, countLevel) = False Then Continue For
-            Dim docType As Integer = StockCountDocumentType(countLevel)
+        ' Both are checked before either is made: an approved daily count of the date would bar the
+        ' weekly one.
+        Dim countLevel As New List(Of POSTypeClass.Unit_Data.StandardUnitLevel)
+        For Each level As POSTypeClass.Unit_Data.StandardUnitLevel In New POSTypeClass.Unit_Data.StandardUnitLevel() {POSTypeClass.Unit_Data.StandardUnitLevel.Day, POSTypeClass.Unit_Data.StandardUnitLevel.Week}
+            If CanCountStock(clsVariable, documentDate, inventoryID, level) = True Then countLevel.Add(level)
+        Next
+        ' Both are saved before either is approved, since an approved count bars a later save of
+        ' the same date.
+        Dim createDocument As New List(Of Document_Data)
+        For Each level As POSTypeClass.Unit_Data.StandardUnitLevel In countLevel
+            Dim docType As Integer = StockCountDocumentType(level)
             Dim groupOfMaterialID As String = MaterialSQL.ListAllStockMaterialID(clsVariable.DocDBUtil, clsVariable.DocConn, inventoryID, docType)
             If groupOfMaterialID = "" Then Continue For
 
@@ -367,15 +378,21 @@ Module StockCountModule
             If GetCountUnitAndCurrentAmount(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, documentDate, inventoryID, unitLargeID, currentAmount, resultText) = False Then
                 Return False
             End If
+            Dim docData As Document_Data = Nothing
             If CreateStockCountDocument(clsVariable, docType, inventoryID, documentDate, materialID, currentAmount, currentAmount, unitLargeID, _
-                                        approveStockCountDocument, resultText) = False Then
+                                        docData, resultText) = False Then
                 Return False
             End If
-            createCount += 1
+            createDocument.Add(docData)
         Next
-        If createCount = 0 Then
+        If createDocument.Count = 0 Then
             resultText = "Stock Count : no daily or weekly count can be made for inventory " & inventoryID & " on " & documentDate.ToString("yyyy-MM-dd") & "."
             Return False
+        End If
+        If approveStockCountDocument = True Then
+            For Each docData As Document_Data In createDocument
+                If ApproveCreatedStockCountDocument(clsVariable, docData, resultText) = False Then Return False
+            Next
         End If
         resultText = ""
         Return True
@@ -424,13 +441,13 @@ Module StockCountModule
     End Function
 
     ''' <summary>
-    ''' Creates, fills and saves a count document (status 1) and approves it when approveDocument is
-    ''' True. A count that cannot be filled or saved is removed again.
+    ''' Creates, fills and saves a count document (status 1, released for anybody to open). A count
+    ''' that cannot be filled or saved is removed again.
     ''' </summary>
     Private Function CreateStockCountDocument(ByVal clsVariable As ClassGlobalVariable, ByVal docType As Integer, ByVal invID As Integer, ByVal docDate As Date, _
                                               ByVal materialID() As Integer, ByVal stockAmount() As Decimal, ByVal currentAmount() As Decimal, _
-                                              ByVal unitLargeID() As Integer, ByVal approveDocument As Boolean, ByRef resultText As String) As Boolean
-        Dim docData As New Document_Data
+                                              ByVal unitLargeID() As Integer, ByRef docData As Document_Data, ByRef resultText As String) As Boolean
+        docData = New Document_Data
         If DocumentModule.CreateNewDocument(clsVariable, docType, invID, invID, -1, -1, False, 0, 0, 0, 0, docDate, docData, resultText) = False Then
             Return False
         End If
@@ -442,22 +459,27 @@ Module StockCountModule
             resultText = saveError
             Return False
         End If
-        ' Nobody is editing a count made here.
         DocumentUtil.ReleaseCurrentAccessStaff(clsVariable, docData.DocumentID, docData.DocumentShopID)
+        resultText = ""
+        Return True
+    End Function
 
-        If approveDocument = True Then
-            Dim updateDate As String = FormatDateTimeForMySQL(GetServerCurrentDateTime(clsVariable.DocDBUtil, clsVariable.DocConn))
-            Dim transaction As MySqlTransaction = clsVariable.DocConn.BeginTransaction()
-            Try
-                InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, transaction, docData.DocumentID, docData.DocumentShopID, _
-                                             FormatDateForMySQL(docDate), clsVariable.DocCurrentStaffData.iStaffID, updateDate, clsVariable.HasIsUpdateDocDetailField)
-                transaction.Commit()
-            Catch ex As Exception
-                resultText = ex.ToString
-                transaction.Rollback()
-                Return False
-            End Try
-        End If
+    ''' <summary>
+    ''' Approves a count made here on its own date, lines as they are: the general approval would
+    ''' drop the lines counted 0.
+    ''' </summary>
+    Private Function ApproveCreatedStockCountDocument(ByVal clsVariable As ClassGlobalVariable, ByVal docData As Document_Data, ByRef resultText As String) As Boolean
+        Dim updateDate As String = FormatDateTimeForMySQL(GetServerCurrentDateTime(clsVariable.DocDBUtil, clsVariable.DocConn))
+        Dim transaction As MySqlTransaction = clsVariable.DocConn.BeginTransaction()
+        Try
+            InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, transaction, docData.DocumentID, docData.DocumentShopID, _
+                                         FormatDateForMySQL(docData.DocumentDate), clsVariable.DocCurrentStaffData.iStaffID, updateDate, clsVariable.HasIsUpdateDocDetailField)
+            transaction.Commit()
+        Catch ex As Exception
+            resultText = ex.ToString
+            transaction.Rollback()
+            Return False
+        End Try
         resultText = ""
         Return True
     End Function

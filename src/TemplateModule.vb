@@ -342,7 +342,7 @@ Module TemplateModule
 
         ' The in-memory list changes only after the commit, so a failed write leaves it as it was.
         DocumentDetail_Data.AddOrUpdateDocDetailData(docTempData.TemplateDetailList, indexInList, docTempData.TemplateID, docTempData.TemplateShopID _
-                                 , docDetailID, 0, materialID _
+                                 , docDetailID, templateDetailOrdering, materialID _
                                  , dt.Rows(0).Item("MaterialCode"), dt.Rows(0).Item("MaterialName") _
                                  , materialVATType, unitName, unitID _
                                  , unitSmallID, addAmount _
