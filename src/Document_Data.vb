@@ -218,6 +218,8 @@ End Module
         Form_PrepareProduct = Form_PrepareMaterial
         ReturnForm = Form_ReturnToVendor
         ImportForm = Form_DirectRO
+        PR = Form_PrepareMaterial
+        TRO = Form_Transfer
         ' Forms this engine never gives a document; from 100 so that none equals a form above or a DocumentTypeID.
         Form_DR = 100
         Form_PRWithNet = 101
@@ -254,9 +256,7 @@ End Module
         REORDER = 132
         SOTI = 133
         CONSOIGN = 134
-        PR = 135
         RTS = 136
-        TRO = 137
         STO = 138
         Request_Reuturn_Form = 139
         Return_Order_Form = 140
