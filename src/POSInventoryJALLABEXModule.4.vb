@@ -201,6 +201,10 @@ Partial Public Class POSInventoryJALLABEXModule
         ' Date and note in memory change only after the commit succeeds.
         adjustDocData.DocumentDate = documentDate
         adjustDocData.DocumentNote = documentNote
+        If adjustDocData.IsNewDocument Then
+            adjustDocData.DocumentStatus = 1
+            adjustDocData.IsNewDocument = False
+        End If
 
         resultText = ""
         Return True

@@ -265,7 +265,7 @@ Partial Public Class POSInventoryJALLABEXModule
         Dim trans As MySqlTransaction = clsVariable.DocConn.BeginTransaction()
         Try
             'ApproveDocument
-            InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, documentDateStr, clsVariable.DocCurrentStaffData.iStaffID, dateStr, clsVariable.HasIsUpdateDocDetailField)
+            InventorySQL.ApproveDocument(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, documentDateStr, approveStaffID, dateStr, clsVariable.HasIsUpdateDocDetailField)
 
             'DeleteZeroCompareAmountMaterialInDocDetail
             InventorySQL.DeleteZeroCompareAmountMaterialInDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, trans, docData.DocumentID, docData.DocumentShopID, docData.DocumentForm, True)
