@@ -290,8 +290,8 @@ Partial Module DocumentModule
     Private Function InsertGroupOfAlertDocumentBatch(ByVal clsVariable As ClassGlobalVariable, ByVal dtAlertDocument As DataTable) As List(Of GroupOfAlertDocumentBatch_Data)
         Dim resultList As List(Of GroupOfAlertDocumentBatch_Data) = New List(Of GroupOfAlertDocumentBatch_Data)
 
-        ' Hidden types are matched against BatchTypeID, the document type of the batch (the
-        ' batch search returns no DocumentTypeID column).
+        ' Hidden types are matched against the DocumentTypeID column, while grouping below uses
+        ' BatchTypeID. Both columns must be present in the batch query result.
         If clsVariable.DocumentTypeNotDisplayInAlertBox <> "" Then
             Dim arrDocumentType As String() = Split(clsVariable.DocumentTypeNotDisplayInAlertBox, ",")
             For i As Integer = 0 To arrDocumentType.Count - 1
@@ -302,7 +302,7 @@ Partial Module DocumentModule
                             Exit For
                         End If
 
-                        If removeDocumentTypeID = dtAlertDocument.Rows(docRowIndex)("BatchTypeID") Then
+                        If removeDocumentTypeID = dtAlertDocument.Rows(docRowIndex)("DocumentTypeID") Then
                             dtAlertDocument.Rows.RemoveAt(docRowIndex)
                             ' Stepping back keeps the row that shifts into this index from being
                             ' skipped after RemoveAt.

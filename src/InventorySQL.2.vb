@@ -52,7 +52,7 @@ Partial Class InventorySQL
                 sqlStm = "Select d.DocumentBatchID, d.ShopID, d.BatchTypeID, d.BatchYear, d.BatchMonth, " & _
                          " d.BatchNumber, d.BatchDate, d.BatchName, pl.ProductLevelName, d.BatchInvID, " & _
                          " d.BatchStatus, s.StaffFirstName, s.StaffLastName, s.StaffCode, d.InputBy as StaffID, " & _
-                         " dt.DocumentTypeName, d.BatchNote as Remark, '' as InvoiceRef, d.InsertDate, d.UpdateDate, " & _
+                         " dt.DocumentTypeName, dt.DocumentTypeID, d.BatchNote as Remark, '' as InvoiceRef, d.InsertDate, d.UpdateDate, " & _
                          " d.ApproveDate, d.CancelDate" & _
                          " From DocumentBatch d INNER JOIN DocumentType dt ON d.BatchTypeID = dt.DocumentTypeID" & _
                          " AND dt.ComputerID = 0 AND " & _
