@@ -320,7 +320,9 @@ Partial Module DocumentModule
             InventorySQL.UpdateMaterialLastOrderAmount(clsVariable.DocDBUtil, clsVariable.DocConn, transaction, _
                                                       docData.DocumentID, docData.DocumentShopID, ReturnDocumentTypeForLastOrderAmount(docData.DocumentForm, docData.DocumentType) _
                                                       , MaterialModule.GetInventoryIDForDocumentLastAmount(docData.DocumentForm, docData.DocumentInventoryID, docData.DocumentToInventoryID), docDateStr)
-
+            ' Committed before the online send: SendDocumentOnline and the failure branch below open
+            ' their own transactions on this connection.
+            transaction.Commit()
         Catch ex As Exception
             resultText = ex.ToString()
             transaction.Rollback()
@@ -362,9 +364,6 @@ Partial Module DocumentModule
                 Return False
             End If
         End If
-        ' The approval transaction is committed only here, after the online send (when required)
-        ' has succeeded.
-        transaction.Commit()
         RemoveZeroAmountMaterialFromDocDetailList(docData)
         docData.DocumentStatus = 2
         docData.DocumentDate = documentDate
