@@ -220,10 +220,12 @@ End Module
         ImportForm = Form_DirectRO
         PR = Form_PrepareMaterial
         TRO = Form_Transfer
+        Form_RO = Form_ROFromTransfer
+        Form_TransferReceipt = Form_ROFromTransfer
+        Form_GROMutipleSource = Form_Prefinish
         ' Forms this engine never gives a document; from 100 so that none equals a form above or a DocumentTypeID.
         Form_DR = 100
         Form_PRWithNet = 101
-        Form_RO = 102
         Form_AutoDROFromTransfer = 103
         Form_RequestTransfer = 104
         Form_NoUnitPrice = 105
@@ -233,7 +235,6 @@ End Module
         Form_DOToRO = 109
         Form_DOToROCheckLot = 110
         Form_DOCheckLotCheckStatus = 111
-        Form_GROMutipleSource = 112
         Form_CountStockDocument = 113
         Form_OrderDocument = 114
         Form_Adjust = 115
@@ -245,7 +246,6 @@ End Module
         Form_ReturnInvoice = 121
         Form_ReturnReceiptFromCustomer = 122
         Form_ReturnReceiptFromVendor = 123
-        Form_TransferReceipt = 124
         Form_StockOnlyTransferReceipt = 125
         Form_PurchaseOrder_VAT = 126
         Form_ReceiveProcess_VAT = 127
