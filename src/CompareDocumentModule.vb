@@ -78,11 +78,7 @@ Module CompareDocumentModule
             Return False
         End If
         Dim dtRef As DataTable = InventorySQL.GetDocument(clsVariable.DocDBUtil, clsVariable.DocConn, compareFromDocumentID, compareFromDocumentShopID, clsVariable.DocLangID)
-        If dtRef.Rows.Count = 0 Then
-            resultText = "Create Compare Document : reference document " & compareFromDocumentID & "/" & compareFromDocumentShopID & " not found."
-            Return False
-        End If
-        If CInt(dtRef.Rows(0)("DocumentStatus")) = 99 Then
+        If dtRef.Rows.Count > 0 AndAlso CInt(dtRef.Rows(0)("DocumentStatus")) = 99 Then
             resultText = "Create Compare Document : reference document is cancelled."
             Return False
         End If

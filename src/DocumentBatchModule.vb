@@ -272,7 +272,7 @@ Module DocumentBatchModule
         Else
             sEndDate = FormatDateForMySQL(endDate)
         End If
-        Dim firstDocType As Integer = CInt(Val(Split(searchFromRequestDocumentType, ",")(0)))
+        Dim firstDocType As Integer = TransferDocumentFromBatchModule.FirstTypeID(searchFromRequestDocumentType)
         Dim docForm As Document_Data.DocumentFormType = Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, firstDocType, New DocumentTypeProperty_Data)
         Dim dtSearch As DataTable = InventorySQL.SearchTransferOrRequestDocument(clsVariable.DocDBUtil, clsVariable.DocConn, docForm, searchFromRequestDocumentType, _
                                                                                  sStartDate, sEndDate, Document_Data.DOCUMENTSTATUS_APPROVE, "", toInvID, clsVariable.DocLangID, _
@@ -410,10 +410,6 @@ Module DocumentBatchModule
     Friend Function RemoveDocumentDataFromBatch(ByVal clsVariable As ClassGlobalVariable, ByVal removeDocInBatchList As List(Of DocumentInBatchDetail_Data), _
                                                 ByRef docBatchData As DocumentBatch_Data, ByRef resultText As String) As Boolean
         If CheckBatchIsWorking(docBatchData, "Remove Document From Batch", resultText) = False Then
-            Return False
-        End If
-        If removeDocInBatchList.Count = 0 Then
-            resultText = "Remove Document From Batch : no document is selected."
             Return False
         End If
         For Each removeDoc As DocumentInBatchDetail_Data In removeDocInBatchList
@@ -617,17 +613,13 @@ Module DocumentBatchModule
     End Function
 
     ''' <summary>
-    ''' The four arrays are parallel. Every entry is checked before anything is written, and all
-    ''' lines are written in one transaction.
+    ''' The four arrays are parallel. Every material and inventory is looked up before anything is
+    ''' written, and all lines are written in one transaction.
     ''' </summary>
     Friend Function UpdateMaterialAmountInMatrixBatch(ByVal clsVariable As ClassGlobalVariable, ByVal materialID() As Integer, ByVal unitID() As Integer, ByVal invID() As Integer, _
                                                       ByVal newAmount() As Decimal, ByRef docBatchDataMatrixForm As DocumentBatchMatrixForm_Data, ByRef resultText As String) As Boolean
         Dim batchData As DocumentBatch_Data = docBatchDataMatrixForm.BatchData
         If CheckBatchIsWorking(batchData, "Update Material Amount", resultText) = False Then
-            Return False
-        End If
-        If materialID.Length <> unitID.Length Or materialID.Length <> invID.Length Or materialID.Length <> newAmount.Length Then
-            resultText = "Update Material Amount : the material, unit, inventory and amount lists differ in length."
             Return False
         End If
         Dim groupToOneUnit As Boolean = batchData.BatchTransferProperty.GroupMaterialToOneUnitWhenCreatePrepareDocument
@@ -643,10 +635,6 @@ Module DocumentBatchModule
             docInBatch(i) = batchData.GetDocumentInBatchListFromToInvID(invID(i))
             If docInBatch(i).DocumentID = -1 Then
                 resultText = "Update Material Amount : no document for InventoryID = " & invID(i) & " in this batch."
-                Return False
-            End If
-            If newAmount(i) < 0 Then
-                resultText = "Update Material Amount : the amount of MaterialID = " & materialID(i) & " is below zero."
                 Return False
             End If
         Next
@@ -955,7 +943,7 @@ Module DocumentBatchModule
     End Function
 #End Region
 
-#Region "Private helpers"
+#Region "Batch rows, checks and matrix"
     Private Function DateOrNothing(ByVal dr As DataRow, ByVal columnName As String) As Date
         If Not dr.Table.Columns.Contains(columnName) Then Return Nothing
         If IsDBNull(dr(columnName)) Then Return Nothing
@@ -1188,7 +1176,7 @@ Module DocumentBatchModule
     ''' <summary>
     ''' Only a saved batch (status 1) can be approved.
     ''' </summary>
-    Private Function CheckBatchCanApprove(ByVal docBatchData As DocumentBatch_Data, ByVal actionText As String, ByRef resultText As String) As Boolean
+    Friend Function CheckBatchCanApprove(ByVal docBatchData As DocumentBatch_Data, ByVal actionText As String, ByRef resultText As String) As Boolean
         If CheckBatchIsWorking(docBatchData, actionText, resultText) = False Then
             Return False
         End If
@@ -1256,7 +1244,7 @@ Module DocumentBatchModule
     ''' Display amount = small amount * UnitLargeRatio / UnitSmallRatio (24 pieces, 1 box = 12
     ''' pieces: 2 boxes), and back.
     ''' </summary>
-    Private Function GetDisplayRatio(ByVal materialData As MaterialDisplayDetail_Data) As Decimal
+    Friend Function GetDisplayRatio(ByVal materialData As MaterialDisplayDetail_Data) As Decimal
         If materialData.UnitSmallRatio = 0 Then
             Return materialData.UnitLargeRatio
         End If
@@ -1298,7 +1286,7 @@ Module DocumentBatchModule
                                                                              materialData.UnitLargeName, displayRatio, materialData.MaterialTaxType)
     End Function
 
-    Private Sub SumMaterialAmountInMatrixRow(ByVal matrixRow As MaterialInBatchMatrix_Data)
+    Friend Sub SumMaterialAmountInMatrixRow(ByVal matrixRow As MaterialInBatchMatrix_Data)
         matrixRow.TotalSmallAmount = 0
         For Each amountInInventory As MaterialAmountPerInventory_Data In matrixRow.MaterialInInventoryList
             matrixRow.TotalSmallAmount += amountInInventory.UnitSmallAmount

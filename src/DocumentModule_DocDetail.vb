@@ -124,7 +124,6 @@ Partial Module DocumentModule
             resultText = "ไม่พบวัตถุดิบที่เลือก"
             Return False
         End If
-        If supplierMaterialCode Is Nothing Then supplierMaterialCode = ""
 
         Dim totalPriceBeforeDiscount, materialDiscount, materialVAT, materialNetPrice As Decimal
         CalculateDocDetailAllPrice(clsVariable, docData.DocumentForm, addAmount, pricePerUnit, discountPercent, discountAmount, materialVATType _
@@ -202,7 +201,7 @@ Partial Module DocumentModule
     ''' </summary>
     Friend Function DeleteDocDetail(ByVal clsVariable As ClassGlobalVariable, ByVal delDocDetailID() As Integer _
                                     , ByRef docData As Document_Data, ByRef resultText As String) As Boolean
-        If delDocDetailID Is Nothing OrElse delDocDetailID.Length = 0 Then
+        If delDocDetailID.Length = 0 Then
             resultText = ""
             Return True
         End If

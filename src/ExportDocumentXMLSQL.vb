@@ -54,13 +54,8 @@ Friend Class ExportDocumentXMLSQL
     End Function
 
     Private Sub FillDocumentTable(ByVal objCnn As MySqlConnection, ByVal ds As DataSet, ByVal tableName As String, ByVal sql As String, ByVal docID As Integer, ByVal docShopID As Integer)
-        Dim cmd As New MySqlCommand(sql, objCnn)
-        cmd.Parameters.AddWithValue("@docID", docID)
-        cmd.Parameters.AddWithValue("@docShopID", docShopID)
-        Dim dt As New DataTable(tableName)
-        Using adapter As New MySqlDataAdapter(cmd)
-            adapter.Fill(dt)
-        End Using
+        Dim dt As DataTable = InventorySQL.ListWithParameters(sql, objCnn, New MySqlParameter("@docID", docID), New MySqlParameter("@docShopID", docShopID))
+        dt.TableName = tableName
         ds.Tables.Add(dt)
     End Sub
 

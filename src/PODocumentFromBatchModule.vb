@@ -14,10 +14,6 @@ Module PODocumentFromBatchModule
     ''' </summary>
     Friend Function CreateNewPODocumentBatch(ByVal clsVariable As ClassGlobalVariable, ByVal POID As Integer, ByVal invID As Integer, _
                                              ByRef POFromBatch As PODocumentFromSelectBatch_Data, ByRef resultText As String) As Boolean
-        If invID <= 0 Then
-            resultText = "Create PO Batch : no inventory."
-            Return False
-        End If
         POFromBatch = New PODocumentFromSelectBatch_Data
         POFromBatch.SetPOBatchTypeAndProperty(clsVariable.DocDBUtil, clsVariable.DocConn, POID)
         If DocumentBatchModule.CreateNewDocumentBatch(clsVariable, POFromBatch.PODocumentTypeID, invID, 0, 0, "", POFromBatch.POBatchData, resultText) = False Then
@@ -81,9 +77,6 @@ Module PODocumentFromBatchModule
     ''' </summary>
     Friend Function RemoveBatchReferenceLinkFromPOBatch(ByVal clsVariable As ClassGlobalVariable, ByVal deleteReferBatchID() As Integer, ByVal deleteReferBatchShopID() As Integer, _
                                                         ByRef POFromBatch As PODocumentFromSelectBatch_Data, ByRef resultText As String) As Boolean
-        If TransferDocumentFromBatchModule.CheckReferBatchSelected(deleteReferBatchID, deleteReferBatchShopID, "Remove Refer Batch", resultText) = False Then
-            Return False
-        End If
         For i As Integer = 0 To deleteReferBatchID.Length - 1
             If TransferDocumentFromBatchModule.CheckCanRemoveReferBatch(deleteReferBatchID(i), deleteReferBatchShopID(i), POFromBatch.POBatchData, _
                                                                         POFromBatch.SelectReferFromBatch, resultText) = False Then
@@ -128,10 +121,6 @@ Module PODocumentFromBatchModule
                                           ByRef resultText As String) As Boolean
         If POFromBatch.POBatchData.DocumentBatchID <= 0 Or POFromBatch.PODocumentData.DocumentID <= 0 Then
             resultText = "Save PO Batch : the PO batch is not created yet."
-            Return False
-        End If
-        If POFromBatch.POBatchData.BatchStatus <> 0 And POFromBatch.POBatchData.BatchStatus <> 1 Then
-            resultText = "Save PO Batch : the batch is already approved or cancelled."
             Return False
         End If
         If DocumentBatchModule.SaveDocumentBatchDataIntoDB(clsVariable, POFromBatch.POBatchData, inventoryID, batchDate, requestDeliveryDate, _
@@ -192,18 +181,9 @@ Module PODocumentFromBatchModule
     Friend Function ApprovePOBatch(ByVal clsVariable As ClassGlobalVariable, ByVal approveStaffID As Integer, ByVal documentBatchDate As Date, _
                                    ByRef POFromBatch As PODocumentFromSelectBatch_Data, ByRef resultText As String) As Boolean
         Dim batchData As DocumentBatch_Data = POFromBatch.POBatchData
-        If batchData.DocumentBatchID <= 0 Or POFromBatch.PODocumentData.DocumentID <= 0 Then
-            resultText = "Approve PO Batch : the PO batch is not created yet."
+        If DocumentBatchModule.CheckBatchCanApprove(batchData, "Approve PO Batch", resultText) = False Then
             Return False
         End If
-        Select Case batchData.BatchStatus
-            Case 0
-                resultText = "Approve PO Batch : save the batch before approving it."
-                Return False
-            Case 2, 99
-                resultText = "Approve PO Batch : the batch is already approved or cancelled."
-                Return False
-        End Select
         Dim newBatchDate As Date
         If DocumentBatchModule.CheckValidDocumentBatchDateForSaveAndApprove(clsVariable, batchData.BatchInventoryID, documentBatchDate, newBatchDate, resultText) = False Then
             Return False
@@ -278,13 +258,12 @@ Module PODocumentFromBatchModule
                 Dim materialID As Integer = CInt(drMaterial("MaterialID"))
                 Dim smallRatio As Decimal = CompareDocumentModule.ValueOrZero(drMaterial, "UnitSmallRatio")
                 Dim largeRatio As Decimal = CompareDocumentModule.ValueOrZero(drMaterial, "UnitLargeRatio")
-                Dim unitRatio As Decimal = largeRatio
-                If smallRatio <> 0 Then unitRatio = largeRatio / smallRatio
                 Dim matrixRow As MaterialInBatchMatrix_Data = MaterialInBatchMatrix_Data.NewMaterialBatchInMatrix(materialID, _
                                         CompareDocumentModule.TextOrEmpty(drMaterial, "MaterialCode"), CompareDocumentModule.TextOrEmpty(drMaterial, "MaterialName"), _
                                         CInt(drMaterial("UnitSmallID")), CInt(drMaterial("UnitLargeID")), _
                                         CompareDocumentModule.TextOrEmpty(drMaterial, "UnitSmallName"), CompareDocumentModule.TextOrEmpty(drMaterial, "UnitLargeName"), _
                                         smallRatio, largeRatio, CInt(CompareDocumentModule.ValueOrZero(drMaterial, "MaterialTaxType")))
+                Dim unitRatio As Decimal = DocumentBatchModule.GetDisplayRatio(matrixRow.MaterialData)
                 For Each inv As ListInventory_Data In POFromBatch.InventoryListInBatch
                     Dim smallAmount As Decimal = 0
                     For Each drAmount As DataRow In dtAllMaterial.Select("MaterialID = " & materialID & " AND InventoryID = " & inv.InventoryID)
@@ -294,9 +273,8 @@ Module PODocumentFromBatchModule
                                         materialID, matrixRow.MaterialData.MaterialCode, matrixRow.MaterialData.MaterialName, smallAmount * unitRatio, smallAmount, _
                                         matrixRow.MaterialData.UnitSmallID, matrixRow.MaterialData.UnitLargeID, matrixRow.MaterialData.UnitLargeName, unitRatio, _
                                         matrixRow.MaterialData.MaterialTaxType))
-                    matrixRow.TotalSmallAmount += smallAmount
                 Next
-                matrixRow.TotalDisplayAmount = matrixRow.TotalSmallAmount * unitRatio
+                DocumentBatchModule.SumMaterialAmountInMatrixRow(matrixRow)
                 POFromBatch.MaterialInMatrixList.Add(matrixRow)
             Next
         End If

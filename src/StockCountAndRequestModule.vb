@@ -177,11 +177,10 @@ Module StockCountAndRequestModule
         Dim smallAmount As Decimal = 0
         Dim refillRow() As DataRow = dtMinMax.Select("MaterialID = " & materialData.MaterialID, "IsOverWrite DESC")
         If refillRow.Length > 0 AndAlso IsDBNull(refillRow(0)(amountColumn)) = False Then smallAmount = CDec(refillRow(0)(amountColumn))
-        Dim unitRatio As Decimal = 1
-        If materialData.UnitLargeRatio <> 0 And materialData.UnitSmallRatio <> 0 Then unitRatio = materialData.UnitSmallRatio / materialData.UnitLargeRatio
+        Dim displayRatio As Decimal = DocumentBatchModule.GetDisplayRatio(materialData)
         Return MaterialAmountPerInventory_Data.NewMaterialAmountPerInventory(invID, "", "", materialData.MaterialID, materialData.MaterialCode, materialData.MaterialName, _
-                                                                             smallAmount / unitRatio, smallAmount, materialData.UnitSmallID, materialData.UnitLargeID, _
-                                                                             materialData.UnitLargeName, unitRatio, materialData.MaterialTaxType)
+                                                                             smallAmount * displayRatio, smallAmount, materialData.UnitSmallID, materialData.UnitLargeID, _
+                                                                             materialData.UnitLargeName, displayRatio, materialData.MaterialTaxType)
     End Function
 
 #End Region

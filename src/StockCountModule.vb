@@ -20,8 +20,7 @@ Module StockCountModule
     ''' Writes one count line per material: stockAmount is the counted and currentAmount the system
     ''' amount, both in unitLargeID of the same position. A material already on the document gets
     ''' its old line replaced; deleteAllOldDocDetail removes every old line first. Nothing is written
-    ''' when the lists differ in length, the document is approved, cancelled or missing, or a
-    ''' material has no such unit.
+    ''' when the document is approved, cancelled or missing, or a material has no such unit.
     ''' </summary>
     Friend Function AddDocDetailForStockCount(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, _
                                               ByVal docID As Integer, ByVal docShopID As Integer, _
@@ -29,10 +28,6 @@ Module StockCountModule
                                               ByVal currentAmount() As Decimal, ByVal unitLargeID() As Integer, _
                                               ByVal insertInDocDetailTemp As Boolean, ByVal deleteAllOldDocDetail As Boolean, _
                                               ByRef resultText As String) As Boolean
-        If materialID.Length <> stockAmount.Length Or materialID.Length <> currentAmount.Length Or materialID.Length <> unitLargeID.Length Then
-            resultText = "Stock Count : the lists of materials, amounts and units differ in length."
-            Return False
-        End If
         If GetDocumentCanChange(dbUtil, conn, docID, docShopID, resultText) Is Nothing Then
             Return False
         End If
@@ -141,7 +136,7 @@ Module StockCountModule
             Return False
         End If
         Return CancelStockCountBefore(dbUtil, conn, docID, docShopID, CDate(dtDoc.Rows(0)("DocumentDate")), _
-                                      CInt(dtDoc.Rows(0)("ProductLevelID")), IntegerOrZero(dtDoc.Rows(0)("UpdateBy")), resultText)
+                                      CInt(dtDoc.Rows(0)("ProductLevelID")), CInt(CompareDocumentModule.ValueOrZero(dtDoc.Rows(0), "UpdateBy")), resultText)
     End Function
 
     ''' <summary>
@@ -165,7 +160,7 @@ Module StockCountModule
             If CInt(monthlyRow("DocumentStatus")) <> 99 Then
                 monthlyDocID = CInt(monthlyRow("DocumentID"))
                 monthlyDocShopID = CInt(monthlyRow("ShopID"))
-                cancelStaffID = IntegerOrZero(monthlyRow("UpdateBy"))
+                cancelStaffID = CInt(CompareDocumentModule.ValueOrZero(monthlyRow, "UpdateBy"))
                 Exit For
             End If
         Next
@@ -486,7 +481,7 @@ Module StockCountModule
 
 #End Region
 
-#Region "Helpers"
+#Region "Units, amounts and document rows"
 
     ''' <summary>
     ''' Per material: the unit its count line takes (the unit of ratio 1, else the one of the
@@ -542,19 +537,14 @@ Module StockCountModule
 
     Private Function CurrentSmallAmount(ByVal dtCurrent As DataTable, ByVal materialID As Integer) As Decimal
         Dim currentRow() As DataRow = dtCurrent.Select("MaterialID = " & materialID)
-        If currentRow.Length = 0 OrElse IsDBNull(currentRow(0)("CurrentAmount")) Then Return 0
-        Return CDec(currentRow(0)("CurrentAmount"))
+        If currentRow.Length = 0 Then Return 0
+        Return CompareDocumentModule.ValueOrZero(currentRow(0), "CurrentAmount")
     End Function
 
     ''' <summary>The document date of the row; a new document without a date counts on the server's date.</summary>
     Private Function DocumentDateOfRow(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal docRow As DataRow) As Date
         If IsDBNull(docRow("DocumentDate")) Then Return GetServerCurrentDateTime(dbUtil, conn).Date
         Return CDate(docRow("DocumentDate"))
-    End Function
-
-    Private Function IntegerOrZero(ByVal value As Object) As Integer
-        If IsDBNull(value) Then Return 0
-        Return CInt(value)
     End Function
 
     ''' <summary>The document's row if it exists and is new (0) or working (1); otherwise Nothing with the reason in resultText.</summary>
@@ -575,16 +565,9 @@ Module StockCountModule
     End Function
 
     Private Function GetDocumentRow(ByVal dbUtil As CDBUtil, ByVal conn As MySqlConnection, ByVal docID As Integer, ByVal docShopID As Integer) As DataTable
-        Dim dtDoc As New DataTable
-        Using cmd As New MySqlCommand("Select DocumentID, ShopID, DocumentTypeID, ProductLevelID, DocumentDate, DocumentStatus, UpdateBy " & _
-                                      "From Document Where DocumentID = @docID AND ShopID = @docShopID", conn)
-            cmd.Parameters.Add(New MySqlParameter("@docID", docID))
-            cmd.Parameters.Add(New MySqlParameter("@docShopID", docShopID))
-            Using adapter As New MySqlDataAdapter(cmd)
-                adapter.Fill(dtDoc)
-            End Using
-        End Using
-        Return dtDoc
+        Return InventorySQL.ListWithParameters("Select DocumentID, ShopID, DocumentTypeID, ProductLevelID, DocumentDate, DocumentStatus, UpdateBy " & _
+                                               "From Document Where DocumentID = @docID AND ShopID = @docShopID", conn, _
+                                               New MySqlParameter("@docID", docID), New MySqlParameter("@docShopID", docShopID))
     End Function
 
 #End Region

@@ -22,7 +22,7 @@ Module TMS_ImportDocumentCSVModule
                                               ByRef resultText As String) As Boolean
         resultDocID = 0
         resultDocShopID = 0
-        If importDocData Is Nothing OrElse importDocData.CanInsertData = False Then
+        If importDocData.CanInsertData = False Then
             resultText = "This document cannot be imported."
             Return False
         End If

@@ -6,7 +6,7 @@ Imports POSDBSQLFront.POSUtilSQL
 ''' A transfer batch refers to approved batches (prepare batches) through DocumentBatchLink. Each
 ''' destination inventory found in the documents of those batches, or in a transfer document of the
 ''' batch, gets one DocumentWithCompareMaterial_Data: its transfer document (when made) compared
-''' with what the referred documents hold for that inventory. The link helpers here serve the PO
+''' with what the referred documents hold for that inventory. The link functions here serve the PO
 ''' batch as well.
 ''' </summary>
 Module TransferDocumentFromBatchModule
@@ -18,10 +18,6 @@ Module TransferDocumentFromBatchModule
     ''' </summary>
     Friend Function CreateNewTransferBatch(ByVal clsVariable As ClassGlobalVariable, ByVal batchTypeID As Integer, ByVal invID As Integer, _
                                            ByRef transferFromBatch As TransferDocumentFromBatch_Data, ByRef resultText As String) As Boolean
-        If Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, batchTypeID, New DocumentTypeProperty_Data) = Document_Data.DocumentFormType.UnknownForm Then
-            resultText = "Create Transfer Batch : document type " & batchTypeID & " is not a known document form."
-            Return False
-        End If
         transferFromBatch = New TransferDocumentFromBatch_Data
         If DocumentBatchModule.CreateNewDocumentBatch(clsVariable, batchTypeID, invID, 0, 0, "", transferFromBatch.TransferBatch, resultText) = False Then
             resultText = "Create Transfer Batch : " & resultText
@@ -196,14 +192,6 @@ Module TransferDocumentFromBatchModule
     Friend Function CreateNewTransferDocumentFromBatch(ByVal clsVariable As ClassGlobalVariable, ByVal documentTypeID As Integer, ByVal fromReferDocumentTypeID As String, _
                                                        ByVal invID As Integer, ByVal toInvID As Integer, ByVal docBatchID As Integer, ByVal docBatchShopID As Integer, _
                                                        ByRef transferFromBatchDoc As DocumentWithCompareMaterial_Data, ByRef resultText As String) As Boolean
-        If docBatchID <= 0 Then
-            resultText = "Create Transfer Document : the transfer batch is not created yet."
-            Return False
-        End If
-        If toInvID <= 0 Then
-            resultText = "Create Transfer Document : no destination inventory."
-            Return False
-        End If
         If fromReferDocumentTypeID Is Nothing OrElse fromReferDocumentTypeID.Trim = "" Then
             fromReferDocumentTypeID = GetReferFromBatchTypeOfBatch(clsVariable, docBatchID, docBatchShopID)
         End If
@@ -293,7 +281,8 @@ Module TransferDocumentFromBatchModule
         Return batchTypeData.ReferFromBatchType
     End Function
 
-    Private Function FirstTypeID(ByVal groupOfTypeID As String) As Integer
+    ''' <summary>The first type ID of a comma-separated list; 0 when it is not a number.</summary>
+    Friend Function FirstTypeID(ByVal groupOfTypeID As String) As Integer
         If groupOfTypeID Is Nothing Then Return 0
         Dim firstID As String = groupOfTypeID.Split(","c)(0).Trim
         If IsNumeric(firstID) Then Return CInt(firstID)
@@ -353,9 +342,6 @@ Module TransferDocumentFromBatchModule
     ''' </summary>
     Friend Function RemovePrepareBatchReferenceLinkFromTransferBatch(ByVal clsVariable As ClassGlobalVariable, ByVal deleteReferBatchID() As Integer, ByVal deleteReferBatchShopID() As Integer, _
                                                                      ByRef transferFromBatch As TransferDocumentFromBatch_Data, ByRef resultText As String) As Boolean
-        If CheckReferBatchSelected(deleteReferBatchID, deleteReferBatchShopID, "Remove Refer Batch", resultText) = False Then
-            Return False
-        End If
         For i As Integer = 0 To deleteReferBatchID.Length - 1
             If CheckCanRemovePrepareBatchFromTransferBatch(clsVariable, deleteReferBatchID(i), deleteReferBatchShopID(i), transferFromBatch, resultText) = False Then
                 Return False
@@ -404,17 +390,6 @@ Module TransferDocumentFromBatchModule
     End Function
 
     ''' <summary>
-    ''' At least one batch, and as many shop IDs as batch IDs.
-    ''' </summary>
-    Friend Function CheckReferBatchSelected(ByVal referBatchID() As Integer, ByVal referBatchShopID() As Integer, ByVal actionText As String, ByRef resultText As String) As Boolean
-        If referBatchID Is Nothing OrElse referBatchShopID Is Nothing OrElse referBatchID.Length = 0 Or referBatchID.Length <> referBatchShopID.Length Then
-            resultText = actionText & " : no batch is selected."
-            Return False
-        End If
-        Return True
-    End Function
-
-    ''' <summary>
     ''' The batch must still be open (status 0 or 1). Each selected batch must exist, be approved
     ''' (status 2), be of a type in referFromBatchType, not be selected twice or already linked
     ''' here, and not be linked to another batch of this batch's type.
@@ -422,9 +397,6 @@ Module TransferDocumentFromBatchModule
     Friend Function CheckCanAddReferBatch(ByVal clsVariable As ClassGlobalVariable, ByVal addReferBatchID() As Integer, ByVal addReferBatchShopID() As Integer, _
                                           ByVal batchData As DocumentBatch_Data, ByVal selectReferFromBatch As List(Of DocumentBatch_Data), _
                                           ByVal referFromBatchType As String, ByRef resultText As String) As Boolean
-        If CheckReferBatchSelected(addReferBatchID, addReferBatchShopID, "Add Refer Batch", resultText) = False Then
-            Return False
-        End If
         If batchData.DocumentBatchID <= 0 Or (batchData.BatchStatus <> 0 And batchData.BatchStatus <> 1) Then
             resultText = "Add Refer Batch : the batch is not open for change."
             Return False
