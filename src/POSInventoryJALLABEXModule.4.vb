@@ -16,7 +16,7 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' written. Both rows are then tied together by one link group. Returns False with resultText
     ''' set when the material is not found or any write fails.
     ''' </summary>
-    Private Function AddOrUpdateAdjustDocDetail(ByRef adjustDocData As AdjustDocument_Data, indexInInitialList As Integer, materialID As Integer, addAmount As Decimal, _
+    Public Function AddOrUpdateAdjustDocDetail(ByRef adjustDocData As AdjustDocument_Data, indexInInitialList As Integer, materialID As Integer, addAmount As Decimal, _
                                                 materialUnitLargeID As Integer, pricePerUnitBeforeMark As Decimal, markUp As Decimal, pricePerUnit As Decimal, _
                                                 discountAmount As Decimal, discountPercent As Decimal, materialVATType As Integer, ByRef resultText As String) As Boolean
         ' Checked before the transaction opens, so an unknown material changes nothing in the
@@ -31,9 +31,9 @@ Partial Public Class POSInventoryJALLABEXModule
         CalculateDocDetailAllPrice(clsVariable, Document_Data.DocumentFormType.Form_DirectRO, addAmount, pricePerUnit, discountPercent, discountAmount, _
                                    materialVATType, totalPriceBeforeDiscount, materialDiscount, materialVAT, materialNetPrice)
 
-        ' The unit ID stored on the line is read from column UnitLargeID. It is also the unit
-        ' compared against the initial lines.
-        Dim materialUnitLargeRatio As Integer = CType(dtMaterial.Rows(0).Item("UnitLargeID"), Integer)
+        ' The unit ID stored on the line is the selected large unit (SelectUnitID). It is also the
+        ' unit compared against the initial lines.
+        Dim materialUnitLargeRatio As Integer = CType(dtMaterial.Rows(0).Item("SelectUnitID"), Integer)
         Dim materialUnitName As String = CType(dtMaterial.Rows(0).Item("UnitLargeName"), String)
         Dim materialUnitSmallRatio As Integer = CType(dtMaterial.Rows(0).Item("UnitSmallID"), Integer)
         ' Converts the added amount into small units. For example, 2 large units with
@@ -158,8 +158,8 @@ Partial Public Class POSInventoryJALLABEXModule
 
 #Region "Save Document"
     ''' <summary>
-    ''' Saves date and note. A new document first gets its number, its lines moved out of the temp
-    ''' table and status 1, all in the same transaction as the header update.
+    ''' Saves date and note. A new document first gets its number and status 1, in the same
+    ''' transaction as the header update.
     ''' </summary>
     Public Function SaveAdjustDocumentDataIntoDB(ByRef adjustDocData As AdjustDocument_Data, documentDate As Date, documentNote As String, ByRef resultText As String) As Boolean
         Dim docDateText As String = FormatDateForMySQL(documentDate)
@@ -170,15 +170,13 @@ Partial Public Class POSInventoryJALLABEXModule
 
         Dim docTrans As MySql.Data.MySqlClient.MySqlTransaction = clsVariable.DocConn.BeginTransaction(IsolationLevel.Serializable)
         Try
-            ' Only a new document is numbered and moved out of the temp table. An existing one
-            ' only has its header updated.
+            ' Only a new document is numbered. An existing one only has its header updated.
             If adjustDocData.IsNewDocument Then
                 adjustDocData.DocumentNumber = InventorySQL.InsertDocumentHeader(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
                                                                     adjustDocData.DocumentID, adjustDocData.DocumentShopID, adjustDocData.AdjustDocumentType, documentDate, _
                                                                     clsVariable.DocYearSettingType, clsVariable.DocLangID, True)
-
-                InventorySQL.MoveDocDetailFromTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
-                                           clsVariable.dtDocDetailField, adjustDocData.DocumentID, adjustDocData.DocumentShopID)
+                ' Its lines are already in DocDetail (AddOrUpdateAdjustDocDetail writes them there), so
+                ' nothing is moved from the temp table, whose move would first delete them.
 
                 InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, 1, currentDateTimeText, clsVariable.DocCurrentStaffData.iStaffID)
             End If

@@ -58,7 +58,21 @@ Public Class AdjustMultipleTests
             Assert.False(m.CanAdjustSelectDocDetailFromInitialList(adj, 2))
             Assert.False(m.CanAdjustSelectDocDetailFromInitialList(adj, -1))
 
+            ' Flour 8 is replaced by 5 and salt 4 at 3 is added; an unknown material writes nothing.
+            Exec(conn, "INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, UnitSmallID) VALUES (103, 'M003', 'Salt', 1)")
+            Assert.False(m.AddOrUpdateAdjustDocDetail(adj, -1, 999, 1, 1, 1, 0, 1, 0, 0, 0, rt))
+            Assert.True(m.AddOrUpdateAdjustDocDetail(adj, 0, Seed.Flour, 5, 1, 5, 0, 5, 0, 0, 0, rt), rt)
+            Assert.True(m.AddOrUpdateAdjustDocDetail(adj, -1, 103, 4, 1, 3, 0, 3, 0, 0, 0, rt), rt)
+            Dim expected As String = "101:-8:1,101:5:1,103:4:2"
+            Assert.Equal(expected, AdjustLines(conn, adj.DocumentID))
+            Assert.Equal(expected, String.Join(",", adj.AdjustDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##") & ":" & d.AdjustLinkGroup)))
+            Assert.Equal(-40D + 25D + 12D, adj.AdjustDocPriceSummary.NetPrice)
+            Assert.Equal({5D, 4D, 4D}, adj.SummaryDocDetailList.Select(Function(d) d.Amount).ToArray())
+            ' The replaced line may not be chosen again.
+            Assert.False(m.CanAdjustSelectDocDetailFromInitialList(adj, 0))
+
             Assert.True(m.SaveAdjustDocumentDataIntoDB(adj, New Date(2024, 3, 5), "recount", rt), rt)
+            Assert.Equal(expected, AdjustLines(conn, adj.DocumentID))
             row = DocRow(conn, adj.DocumentID, adj.DocumentShopID)
             Assert.Equal(1, CInt(row("DocumentStatus")))
             Assert.Equal(New Date(2024, 3, 5), CDate(row("DocumentDate")))
@@ -78,12 +92,21 @@ Public Class AdjustMultipleTests
             Assert.Equal(New Date(2024, 3, 6), CDate(row("DocumentDate")))
             Assert.Equal(1, CInt(row("ApproveBy")))
             Assert.Equal(2, adj.DocumentStatus)
+            Assert.Equal(expected, AdjustLines(conn, adj.DocumentID))
+            ' The next adjust starts from flour 5, sugar 4, salt 4.
+            Assert.True(m.NewAdjustDocument(main, adj, rt), rt)
+            Assert.Equal("101:5,102:4,103:4", String.Join(",", adj.InitialDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##"))))
 
             Assert.True(m.SetLockEditDetailInDocument(main, True, 1, rt), rt)
             Assert.True(main.LockEditDocDetail)
             Assert.Equal(1, CInt(DocRow(conn, 1, Seed.ShopA)("LockEditDetail")))
         End Using
     End Sub
+
+    Private Shared Function AdjustLines(conn As MySqlConnection, docID As Integer) As String
+        Return String.Join(",", Rows(conn, "SELECT ProductID, ProductAmount, AdjustLinkGroup FROM DocDetail WHERE DocumentID = " & docID & " AND ShopID = 2 ORDER BY DocDetailID").Rows.Cast(Of DataRow)() _
+                               .Select(Function(r) r(0) & ":" & CDec(r(1)).ToString("0.##") & ":" & r(2)))
+    End Function
 
     <Fact>
     Public Sub CancelRemovesAnUnsavedAdjustOrVoidsASavedOneAndRedisplaysTheAdjustsOfTheMainDocument()
@@ -106,8 +129,7 @@ Public Class AdjustMultipleTests
             Assert.True(m.NewAdjustDocument(main, adj, rt), rt)
             Assert.Equal(2, adj.AdjustNo)
             Assert.True(m.SaveAdjustDocumentDataIntoDB(adj, New Date(2024, 3, 5), "", rt), rt)
-            Exec(conn, "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, ProductAmount, ProductPricePerUnit, UnitID, UnitName, UnitSmallAmount, ProductNetPrice, AdjustLinkGroup) VALUES " &
-                 "(1, " & adj.DocumentID & ", 2, 102, 1, 1, 20, 1, 'piece', 1, 20, 1)")
+            Assert.True(m.AddOrUpdateAdjustDocDetail(adj, -1, Seed.Sugar, 1, 1, 20, 0, 20, 0, 0, 0, rt), rt)
             Assert.True(m.CancelAdjustDocument(main, adj, disp, rt), rt)
             Dim row As DataRow = DocRow(conn, adj.DocumentID, adj.DocumentShopID)
             Assert.Equal(99, CInt(row("DocumentStatus")))
