@@ -175,8 +175,6 @@ Partial Public Class POSInventoryJALLABEXModule
                 adjustDocData.DocumentNumber = InventorySQL.InsertDocumentHeader(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, _
                                                                     adjustDocData.DocumentID, adjustDocData.DocumentShopID, adjustDocData.AdjustDocumentType, documentDate, _
                                                                     clsVariable.DocYearSettingType, clsVariable.DocLangID, True)
-                ' Its lines are already in DocDetail (AddOrUpdateAdjustDocDetail writes them there), so
-                ' nothing is moved from the temp table, whose move would first delete them.
 
                 InventorySQL.UpdateDocumentStatus(clsVariable.DocDBUtil, clsVariable.DocConn, docTrans, adjustDocData.DocumentID, adjustDocData.DocumentShopID, 1, currentDateTimeText, clsVariable.DocCurrentStaffData.iStaffID)
             End If
