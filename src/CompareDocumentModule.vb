@@ -429,7 +429,8 @@ Module CompareDocumentModule
     End Function
 
     ''' <summary>
-    ''' Deletes the lines (when there are any) and compares the materials again.
+    ''' Deletes the lines (when there are any) and compares the materials again; a material with no
+    ''' line left has its compare rows zeroed and its surplus row dropped.
     ''' </summary>
     Private Function DeleteLinesAndCompareAgain(ByVal clsVariable As ClassGlobalVariable, ByVal delDocDetailID As List(Of Integer), ByVal materialIDs As List(Of Integer), _
                                                 ByRef updateIndexInCompareList() As Integer, ByRef updateIndexInSurplusList As Integer, _
@@ -445,8 +446,12 @@ Module CompareDocumentModule
         updateIndexInSurplusList = -1
         Try
             For Each materialID As Integer In materialIDs
-                compareDocData.CompareMaterialFromDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, compareDocData.MainDocument.DocDetailList, _
-                                                            indexInCompareList, indexInSurplusList)
+                If compareDocData.MainDocument.DocDetailList.Exists(Function(d) d.MaterialID = materialID) Then
+                    compareDocData.CompareMaterialFromDocDetail(clsVariable.DocDBUtil, clsVariable.DocConn, materialID, compareDocData.MainDocument.DocDetailList, _
+                                                                indexInCompareList, indexInSurplusList)
+                Else
+                    compareDocData.ResetCompareAmountInCompareList(materialID, indexInCompareList, indexInSurplusList)
+                End If
                 allIndex.AddRange(indexInCompareList)
                 If indexInSurplusList = -99 Or updateIndexInSurplusList = -99 Then
                     updateIndexInSurplusList = -99

@@ -229,6 +229,23 @@ Public Class TransferFromBatchCompareTests
             Assert.True(m.CompareDocument_AddOrUpdateDocDetail(c, Seed.Flour, 1, 2, idx, sidx, r), r)
             Assert.True(m.CompareDocument_AddOrUpdateDocDetail(c, Seed.Sugar, 2, 2, idx, sidx, r), r)
             Assert.Equal(13D, c.GetMaterialDataFromSurplusList(Seed.Flour).UnitSmallAmount)
+
+            ' salt is not on the transfer: its surplus row goes with its last line, by line or by surplus
+            Exec(conn, "INSERT INTO Materials (MaterialID, MaterialCode, MaterialName, UnitSmallID) VALUES (103, 'M003', 'Salt', 1)")
+            For Each bySurplus As Boolean In {False, True}
+                Assert.True(m.CompareDocument_AddOrUpdateDocDetail(c, 103, 4, 1, idx, sidx, r), r)
+                Dim saltLine As Integer = c.MainDocument.DocDetailList.Last().DocDetailID
+                Dim delete = Function() If(bySurplus, m.CompareDocument_DeleteMaterialInSurplusList(103, c, idx, sidx, r), m.CompareDocument_DeleteDocDetail({saltLine}, c, idx, sidx, r))
+                Assert.True(delete(), r)
+                Assert.Equal(-99, sidx)
+                Assert.False(delete())
+            Next
+            Dim loaded As DocumentWithCompareMaterial_Data = Nothing
+            Assert.True(m.CompareDocument_LoadDocumentDetail(c.MainDocument.DocumentID, c.MainDocument.DocumentShopID, True, 0, 0, loaded, r), r)
+            For Each d As DocumentWithCompareMaterial_Data In {c, loaded}
+                Assert.Equal({Seed.Flour}, d.SurplusMaterialList.Select(Function(s) s.MaterialID).ToArray())
+                Assert.Equal({5D, 24D}, d.CompareWithMaterialList.Select(Function(x) x.CompareSmallAmount).ToArray())
+            Next
             Dim before As String = Lines(conn, c)
 
             ' a line ID, a surplus or a compare row the document does not have: nothing changes
