@@ -129,7 +129,7 @@ Partial Public Class POSInventoryJALLABEXModule
                                                                     initialDocDetailData.UnitID, initialDocDetailData.UnitSmallID, _
                                                                     -initialDocDetailData.Amount, initialDocDetailData.PricePerUnit, -initialDocDetailData.MaterialTotalPriceBeforeDiscount, _
                                                                     -initialDocDetailData.MaterialDiscount, -initialDocDetailData.DiscountPercent, -initialDocDetailData.DiscountAmount, -initialDocDetailData.MaterialVAT, _
-                                                                    -initialDocDetailData.MaterialNetPrice, initialDocDetailData.UnitSmallAmount)
+                                                                    -initialDocDetailData.MaterialNetPrice, -initialDocDetailData.UnitSmallAmount)
         End If
         If addAmount > 0 Then
             AdjustDocumentDetail_Data.AddNewAdjustJALLABEXDocDetailData(adjustDocData.AdjustDocDetailList, adjustDocData.AdjustNo, adjustDetailGroup, adjustLinkGroup, _

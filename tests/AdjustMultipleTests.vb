@@ -63,11 +63,12 @@ Public Class AdjustMultipleTests
             Assert.False(m.AddOrUpdateAdjustDocDetail(adj, -1, 999, 1, 1, 1, 0, 1, 0, 0, 0, rt))
             Assert.True(m.AddOrUpdateAdjustDocDetail(adj, 0, Seed.Flour, 5, 1, 5, 0, 5, 0, 0, 0, rt), rt)
             Assert.True(m.AddOrUpdateAdjustDocDetail(adj, -1, 103, 4, 1, 3, 0, 3, 0, 0, 0, rt), rt)
-            Dim expected As String = "101:-8:1,101:5:1,103:4:2"
+            Dim expected As String = "101:-8:-8:1,101:5:5:1,103:4:4:2"
             Assert.Equal(expected, AdjustLines(conn, adj.DocumentID))
-            Assert.Equal(expected, String.Join(",", adj.AdjustDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##") & ":" & d.AdjustLinkGroup)))
+            Assert.Equal(expected, String.Join(",", adj.AdjustDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##") & ":" & d.UnitSmallAmount.ToString("0.##") & ":" & d.AdjustLinkGroup)))
             Assert.Equal(-40D + 25D + 12D, adj.AdjustDocPriceSummary.NetPrice)
-            Assert.Equal({5D, 4D, 4D}, adj.SummaryDocDetailList.Select(Function(d) d.Amount).ToArray())
+            Dim summary As String = String.Join(",", adj.SummaryDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##") & ":" & d.UnitSmallAmount.ToString("0.##")))
+            Assert.Equal("101:5:5,102:4:4,103:4:4", summary)
             ' The replaced line may not be chosen again.
             Assert.False(m.CanAdjustSelectDocDetailFromInitialList(adj, 0))
 
@@ -93,9 +94,9 @@ Public Class AdjustMultipleTests
             Assert.Equal(1, CInt(row("ApproveBy")))
             Assert.Equal(2, adj.DocumentStatus)
             Assert.Equal(expected, AdjustLines(conn, adj.DocumentID))
-            ' The next adjust starts from flour 5, sugar 4, salt 4.
+            ' The next adjust starts from DocDetail with the summary of this one.
             Assert.True(m.NewAdjustDocument(main, adj, rt), rt)
-            Assert.Equal("101:5,102:4,103:4", String.Join(",", adj.InitialDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##"))))
+            Assert.Equal(summary, String.Join(",", adj.InitialDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##") & ":" & d.UnitSmallAmount.ToString("0.##"))))
 
             Assert.True(m.SetLockEditDetailInDocument(main, True, 1, rt), rt)
             Assert.True(main.LockEditDocDetail)
@@ -104,8 +105,8 @@ Public Class AdjustMultipleTests
     End Sub
 
     Private Shared Function AdjustLines(conn As MySqlConnection, docID As Integer) As String
-        Return String.Join(",", Rows(conn, "SELECT ProductID, ProductAmount, AdjustLinkGroup FROM DocDetail WHERE DocumentID = " & docID & " AND ShopID = 2 ORDER BY DocDetailID").Rows.Cast(Of DataRow)() _
-                               .Select(Function(r) r(0) & ":" & CDec(r(1)).ToString("0.##") & ":" & r(2)))
+        Return String.Join(",", Rows(conn, "SELECT ProductID, ProductAmount, UnitSmallAmount, AdjustLinkGroup FROM DocDetail WHERE DocumentID = " & docID & " AND ShopID = 2 ORDER BY DocDetailID").Rows.Cast(Of DataRow)() _
+                               .Select(Function(r) r(0) & ":" & CDec(r(1)).ToString("0.##") & ":" & CDec(r(2)).ToString("0.##") & ":" & r(3)))
     End Function
 
     <Fact>
