@@ -240,8 +240,8 @@ Module AdjustDocumentDataModule
                     summaryData.MaterialNetPrice += compareData.MaterialNetPrice
                 End If
             Next
-            ' Groups whose adjusted quantity is zero or below are dropped from the summary.
-            If summaryData.Amount > 0 Then
+            ' Groups whose adjusted quantity is below zero are dropped from the summary.
+            If summaryData.Amount >= 0 Then
                 If summaryData.Amount = 0 Then
                     summaryData.PricePerUnit = 0
                 Else

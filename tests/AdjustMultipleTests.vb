@@ -104,6 +104,20 @@ Public Class AdjustMultipleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ALineAdjustedToZeroKeepsItsGroupInTheSummary()
+        Using conn = Seed.Basic()
+            SeedDirectReceiveWithOneAdjust(conn)
+            Dim m = NewModule(conn, 1, Seed.ShopA)
+            Dim adj As AdjustDocument_Data = Nothing
+            Dim rt As String = ""
+            Assert.True(m.NewAdjustDocument(LoadMain(m), adj, rt), rt)
+            ' All 4 sugar are gone: sugar stays in the summary, at 0.
+            Assert.True(m.AddOrUpdateAdjustDocDetail(adj, 1, Seed.Sugar, 0, 1, 20, 0, 20, 0, 0, 0, rt), rt)
+            Assert.Equal("101:8:1,102:0:2", String.Join(",", adj.SummaryDocDetailList.Select(Function(d) d.MaterialID & ":" & d.Amount.ToString("0.##") & ":" & d.AdjustDetailGroup)))
+        End Using
+    End Sub
+
     Private Shared Function AdjustLines(conn As MySqlConnection, docID As Integer) As String
         Return String.Join(",", Rows(conn, "SELECT ProductID, ProductAmount, UnitSmallAmount, AdjustLinkGroup FROM DocDetail WHERE DocumentID = " & docID & " AND ShopID = 2 ORDER BY DocDetailID").Rows.Cast(Of DataRow)() _
                                .Select(Function(r) r(0) & ":" & CDec(r(1)).ToString("0.##") & ":" & CDec(r(2)).ToString("0.##") & ":" & r(3)))
