@@ -445,7 +445,7 @@ Public Class MaterialWithDocDetail_Data
             .MarkUpPercent = 0
             .DiscountPercent = 0
             .DiscountAmount = 0
-            .SupplierMaterialCode = 0
+            .SupplierMaterialCode = ""
             .DeliveryCost = 0
             .DeliveryCost2 = 0
             .ReferenceNetPrice = 0
