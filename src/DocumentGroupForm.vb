@@ -184,9 +184,10 @@ Public Class DocumentTypeFromTransferGroup_Data
       Return New DocumentTypeFromTransferGroup_Data
     End If
 
-    ' An empty table is passed, so the type lookup is skipped: the returned DocumentTypeID is 0
-    ' and DocumentTypeName is empty, whatever the row holds.
+    ' An empty table is passed, so the type lookup is skipped: DocumentTypeName is empty and
+    ' DocumentTypeID is set from the requested docTypeID afterwards.
     Dim docType As DocumentTypeFromTransferGroup_Data = NewDocumentTypeFromTransferGroup(dt.Rows(0), docForm, New DataTable)
+    docType.DocumentTypeID = docTypeID
 
     Select Case docForm
       ' TransferBatch shares the TransferGroup rules.
