@@ -284,7 +284,7 @@ Partial Module DocumentModule
                             materialWithDocDetailOrderAmountListItem.PricePerUnit, materialWithDocDetailOrderAmountListItem.MarkUpPercent, _
                             materialWithDocDetailOrderAmountListItem.PricePerUnitBeforeMark, materialWithDocDetailOrderAmountListItem.MaterialVAT, _
                             materialWithDocDetailOrderAmountListItem.MaterialVATType, materialWithDocDetailOrderAmountListItem.UnitData.UnitSmallID, materialWithDocDetailOrderAmountListItem.UnitData.UnitLargeID, _
-                             materialWithDocDetailOrderAmountListItem.UnitData.UnitLargeName, storeMaterialAmount, materialWithDocDetailOrderAmountListItem.MaterialNetPrice, prefinishDocData.PrefinishDocument.thisDocumentInTemp, _
+                             materialWithDocDetailOrderAmountListItem.UnitData.UnitLargeName, storeMaterialAmount, materialWithDocDetailOrderAmountListItem.MaterialNetPrice, prefinishDocData.OrderAmountForPrefinishDocument.thisDocumentInTemp, _
                             materialWithDocDetailOrderAmountListItem.SupplierMaterialCode, materialWithDocDetailOrderAmountListItem.DeliveryCost, materialWithDocDetailOrderAmountListItem.DeliveryCost2, materialWithDocDetailOrderAmountListItem.ExtraValue1, materialWithDocDetailOrderAmountListItem.ExtraValue2, materialWithDocDetailOrderAmountListItem.ExtraValue3, materialWithDocDetailOrderAmountListItem.ExtraValue4, materialWithDocDetailOrderAmountListItem.ExtraValue5, materialWithDocDetailOrderAmountListItem.ExtraText1, materialWithDocDetailOrderAmountListItem.ExtraText2, materialWithDocDetailOrderAmountListItem.ExtraText3, materialWithDocDetailOrderAmountListItem.ExtraText4, materialWithDocDetailOrderAmountListItem.ExtraText5)
 
 
