@@ -123,7 +123,6 @@ Partial Module DocumentModule
                      ENUM_DOCUMENT_TYPE.SO_VD, ENUM_DOCUMENT_TYPE.AP_DN
                     'Not Use Per Unit Price
                 Case Else
-                    checkMaterialUsePerUnitPrice = False
                     For DocTypeIndex As Integer = 0 To clsVariable.DocumentTypeForUsingAvgPrice.Length - 1
                         If docType(i) = clsVariable.DocumentTypeForUsingAvgPrice(DocTypeIndex) Then
                             checkMaterialUsePerUnitPrice = True
