@@ -118,7 +118,7 @@ Partial Module DocumentModule
                         ' The profile's ProvinceName is overwritten with the province looked up
                         ' from DeliveryProvince, so the joined address shows the delivery
                         ' province. CInt expects DeliveryProvince to hold a numeric value here.
-                        dtSource.Rows(0).Item("ProvinceName") = POSUtilSQL.GetProvince(clsVariable.DocDBUtil, clsVariable.DocConn, CInt(dtSource.Rows(0).Item("DeliveryProvince")), clsVariable.DocLangID) 'Delivery Province
+                        If IsDBNull(dtSource.Rows(0).Item("DeliveryProvince")) Then dtSource.Rows(0).Item("ProvinceName") = "" Else dtSource.Rows(0).Item("ProvinceName") = POSUtilSQL.GetProvince(clsVariable.DocDBUtil, clsVariable.DocConn, CInt(dtSource.Rows(0).Item("DeliveryProvince")), clsVariable.DocLangID) 'Delivery Province
                         If IsDBNull(dtSource.Rows(0).Item("DeliveryZipCode")) Then dtSource.Rows(0).Item("DeliveryZipCode") = "" 'Delivery Zipcode
                         If IsDBNull(dtSource.Rows(0).Item("DeliveryTelephone")) Then dtSource.Rows(0).Item("DeliveryTelephone") = "" 'Delivery Telephone
                         If IsDBNull(dtSource.Rows(0).Item("DeliveryFax")) Then dtSource.Rows(0).Item("DeliveryFax") = "" 'Delivery Fax
