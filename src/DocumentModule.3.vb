@@ -84,7 +84,7 @@ Partial Module DocumentModule
         End If
         vDocFormType = Document_Data.GetDocumentFrom(clsVariable.DocDBUtil, clsVariable.DocConn, documentTypeID, docTypePropertyData)
 
-        If IsDBNull(refToDocDT.Rows(0)("Remark")) Then
+        If refToDocDT.Rows.Count = 0 OrElse IsDBNull(refToDocDT.Rows(0)("Remark")) Then
             remark = ""
         Else
             remark = refToDocDT.Rows(0)("Remark")
