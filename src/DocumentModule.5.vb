@@ -394,11 +394,13 @@ Partial Module DocumentModule
         Next
         documentDetailString = detailString.ToString
         ' Strips the trailing ", " left after the last fragment. With an empty summary table the
-        ' string is empty, the length becomes -2, and Mid throws an ArgumentException.
-        documentDetailString = Mid(documentDetailString, 1, Len(documentDetailString) - 2)
+        ' string is empty and no detail is inserted.
+        If Len(documentDetailString) >= 2 Then
+            documentDetailString = Mid(documentDetailString, 1, Len(documentDetailString) - 2)
 
-        'Insert Document Detail.
-        InventorySQL.InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtDocDetailField, documentDetailString, False)
+            'Insert Document Detail.
+            InventorySQL.InsertGroupOfDocumentDetail(clsVariable.DocDBUtil, clsVariable.DocConn, dbTrans, clsVariable.dtDocDetailField, documentDetailString, False)
+        End If
     End Sub
 
 
