@@ -35,7 +35,7 @@ Partial Module DocumentModule
         clsVariable.DefaultShopVAT = InventorySQL.GetShopVAT(clsVariable.DocDBUtil, clsVariable.DocConn, docData.DocumentInventoryID)
 
         ' Runs before the transaction opens, so it is not covered by the rollback below.
-        If UpdateAvgCostIntoDocDetailWhenApproveDocument(clsVariable, docData.DocumentID, docData.DocumentShopID, docData.DocumentType, docData.DocumentDate, docData.DocumentInventoryID, False, resultText) = False Then
+        If UpdateAvgCostIntoDocDetailWhenApproveDocument(clsVariable, docData.DocumentID, docData.DocumentShopID, docData.DocumentType, documentDate, docData.DocumentInventoryID, False, resultText) = False Then
             Return False
 
         End If
@@ -527,6 +527,7 @@ Partial Module DocumentModule
 
 
         If UpdateAvgCostIntoDocDetailWhenApproveDocument(clsVariable, docData.DocumentID, docData.DocumentShopID, docData.DocumentType, documentDate, docData.DocumentInventoryID, False, resultText) = False Then
+            Return False
         End If
 
         Dim approvedDate As Date = POSDBSQLFront.POSUtilSQL.GetServerCurrentDateTime(clsVariable.DocDBUtil, clsVariable.DocConn)
