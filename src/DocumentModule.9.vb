@@ -193,7 +193,7 @@ Partial Module DocumentModule
                         ' amount is rebuilt from its small-unit amount, and the price is
                         ' recalculated per display unit.
                         If docDetail.UnitID <> matData.UnitData.UnitLargeID Then
-                            If matData.UnitData.UnitLargeRatio <> 0 Then
+                            If matData.UnitData.UnitLargeRatio <> 0 AndAlso matData.UnitData.UnitSmallRatio <> 0 Then
                                 matData.Amount = docDetail.UnitSmallAmount * matData.UnitData.UnitLargeRatio / matData.UnitData.UnitSmallRatio
                                 ' Both values must be non-zero. A zero amount would divide by
                                 ' zero at the division below.
