@@ -378,13 +378,14 @@ End Class
     End Function
 
     ''' <summary>
-    ''' Builds a new instance by passing every field, in parameter order, to
-    ''' NewSearchDocumentResult. A field added to the class must be added to both methods, or the
-    ''' copy leaves it at its default. The copy is shallow: String fields refer to the same
+    ''' Builds a new instance by passing every field except ToDocumentNumber, in parameter order, to
+    ''' NewSearchDocumentResult, then sets ToDocumentNumber on the result. A field added to the class
+    ''' must be added to both methods, or the copy leaves it at its default. The copy is
+    ''' shallow: String fields refer to the same
     ''' immutable strings.
     ''' </summary>
     Public Shared Function CopySearchDocumentResult(originalDocumentResult As SearchDocumentResult_Data) As SearchDocumentResult_Data
-        Return SearchDocumentResult_Data.NewSearchDocumentResult(originalDocumentResult.DocumentID,
+        Dim copyResult As SearchDocumentResult_Data = SearchDocumentResult_Data.NewSearchDocumentResult(originalDocumentResult.DocumentID,
                                                                  originalDocumentResult.DocumentShopID,
                                                                  originalDocumentResult.DocumentStatus,
                                                                  originalDocumentResult.DocumentReceiveBy,
@@ -415,6 +416,8 @@ End Class
                                                                  originalDocumentResult.NoOfAllAdjustDocument,
                                                                  originalDocumentResult.NoOfWorkingAdjustDocument
                                                                  )
+        copyResult.ToDocumentNumber = originalDocumentResult.ToDocumentNumber
+        Return copyResult
     End Function
 End Class
 <Serializable()> Public Class ListInventory_Data
