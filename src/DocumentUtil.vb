@@ -237,7 +237,7 @@ Module DocumentUtil
                 ratio = 1
             End If
             If ratio <> 1 Then
-                largeAmount = amount \ ratio
+                largeAmount = Math.Floor(amount / ratio)
                 ' Mod on Decimal keeps any fraction, so 30.5 with a ratio of 12 leaves 6.5 for the
                 ' next row or for the small unit.
                 amount = amount Mod ratio
@@ -297,7 +297,7 @@ Module DocumentUtil
             ratio = 1
         End If
         If ratio <> 1 Then
-            largeAmount = amount \ ratio
+            largeAmount = Math.Floor(amount / ratio)
             amount = amount Mod ratio
             If largeAmount > 0 Then
                 result += Format(largeAmount, "#,##0") & " " & unitLargeName & " "
@@ -395,6 +395,8 @@ Module DocumentUtil
             toDBTrans.Rollback()
             resultText = ex.ToString
             Return False
+        Finally
+            toDBConn.Close()
         End Try
 
         ' The local send flag is cleared only after the branch transaction has committed, and in a
@@ -619,9 +621,12 @@ Module DocumentUtil
                         result += strData.Chars(i)
                     End If
 
-                ' A doubled quote toggles twice and disappears without adding a quote character.
+                ' Inside quotes, a doubled quote adds one quote character.
                 Case """"
-                    If startDollar = True Then
+                    If startDollar = True AndAlso i + 1 < Len(strData) AndAlso strData.Chars(i + 1) = """"c Then
+                        result += """"
+                        i += 1
+                    ElseIf startDollar = True Then
                         startDollar = False
                     Else
                         startDollar = True

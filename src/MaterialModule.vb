@@ -304,11 +304,10 @@ Module MaterialModule
 
                     If unitLargeRatio <> 1 Then
                         If Num < materialDV.Count - 1 Then
-                            ' Integer division in whole units. CLng rounds both the remainder and
-                            ' the ratio to whole numbers, then \ drops the fraction. Example with
-                            ' ratios 30, 12 and 1 and 65 small units: 65 \ 30 = 2 crates, shown as
-                            ' 60, leaving 5; then 5 \ 12 = 0 dozens; the last row takes the 5.
-                            amountInLargeMaterial = CLng(remainder) \ CLng(unitLargeRatio)
+                            ' Whole units only, the fraction dropped. Example with ratios 30, 12
+                            ' and 1 and 65 small units: 65 / 30 gives 2 crates, shown as 60,
+                            ' leaving 5; then 5 / 12 gives 0 dozens; the last row takes the 5.
+                            amountInLargeMaterial = Math.Floor(remainder / unitLargeRatio)
                             displayAmount = amountInLargeMaterial * unitLargeRatio
                         Else
                             ' The last row takes everything left, as a possibly fractional amount

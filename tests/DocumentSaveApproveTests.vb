@@ -114,6 +114,10 @@ Public Class DocumentSaveApproveTests
             ' No movement at all counts as none in stock.
             Dim mb = NewModule(conn, 1, Seed.ShopB)
             Assert.Equal({"101 1/0", "102 12/0"}, ShortOf(mb, Transfer(mb, Seed.ShopB, Seed.ShopA, Day, 1, 1)))
+            ' 11.6 pieces are less than a box.
+            Dim texts As List(Of MaterialTransferAndCurrentAmount_Data) = Nothing
+            Assert.False(mb.CheckMaterialInStockEnoughForTransferDocument(Transfer(mb, Seed.ShopB, Seed.ShopA, Day, 11.6D, 1), texts))
+            Assert.Equal({"12 piece", "1 box"}, texts.Select(Function(s) s.TransferAmountText))
 
             Dim t1 = Transfer(m, Seed.Warehouse, Seed.ShopA, Day.AddDays(1), 8, 1)
             Assert.True(m.ApproveTransferDocumentData(t1, Day.AddDays(1), r), r)

@@ -89,6 +89,9 @@ Public Class StockCountTests
             Assert.Equal("box", display.DisplayInLargeUnit(0).UnitLargeName)
             Assert.Equal(2D, display.DisplayInLargeUnit(0).DisplayAmount)
             Assert.Equal(6D, display.DisplayInLargeUnit(1).DisplayAmount)
+            ' 11.6 pieces are less than a box.
+            Assert.True(POSInventoryJALLABEXModule.StockCount_DisplayMaterialAmountInEachUnit(New CDBUtil(), conn, "1", Flour, 11.6D, display, rt), rt)
+            Assert.Equal({0D, 11.6D}, display.DisplayInLargeUnit.Select(Function(u) u.DisplayAmount))
         End Using
     End Sub
 
