@@ -517,7 +517,7 @@ End Module
                     comeFromDocTypeID = DOCUMENTTYPE_TRANSFER
                     docForm = DocumentFormType.Form_ROFromTransfer
                 Case DOCUMENTTYPE_ROTRANSFERWITHCOST
-                    comeFromDocTypeID = DOCUMENTTYPE_REQUEST
+                    comeFromDocTypeID = DOCUMENTTYPE_TRANSFERWITHCOST
                     docForm = DocumentFormType.Form_ROFromTransferWithCost
                 Case DOCUMENTTYPE_DIRECTRO
                     docForm = DocumentFormType.Form_DirectRO
