@@ -168,7 +168,12 @@ Module ExportImportForMAC5Module
 
         ' The text is read as day/month/year. New Date throws for impossible parts, such as day 31
         ' in month 2.
-        Dim docDate As Date = New Date(iYear, iMonth, iDay)
+        Dim docDate As Date
+        Try
+            docDate = New Date(iYear, iMonth, iDay)
+        Catch ex As ArgumentOutOfRangeException
+            Return Nothing
+        End Try
 
         Return docDate
     End Function
@@ -645,8 +650,8 @@ Module ExportImportForMAC5Module
     Private Function WriteExportDataFromDataTableToTextFile(ByVal clsVariable As ClassGlobalVariable, ByVal resultFileName As String, ByVal dtDocument As DataTable _
                                                             , ByVal dtDocDetail As DataTable, ByVal exportDataType As ExportToMAC5DataType _
                                                             , ByRef resultText As String) As Boolean
-        Dim fs As System.IO.FileStream
-        Dim sw As System.IO.StreamWriter
+        Dim fs As System.IO.FileStream = Nothing
+        Dim sw As System.IO.StreamWriter = Nothing
         'default value header
         Dim PriceSummary, discount1, discount2, idiscount1, idiscount2, tax, totalPrice As Decimal
         Dim invoiceRef As String = ""
@@ -843,6 +848,8 @@ Module ExportImportForMAC5Module
             fs.Close()
 
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
+            If fs IsNot Nothing Then fs.Close()
             resultText = ex.ToString()
             Return False
         End Try
@@ -852,8 +859,8 @@ Module ExportImportForMAC5Module
     End Function
 
     Private Function WriteExportSaleDataFromDataTableToTextFile(ByVal clsVariable As ClassGlobalVariable, ByVal resultFileName As String, ByVal dtSaleData As DataTable, ByRef resultText As String) As Boolean
-        Dim fs As System.IO.FileStream
-        Dim sw As System.IO.StreamWriter
+        Dim fs As System.IO.FileStream = Nothing
+        Dim sw As System.IO.StreamWriter = Nothing
         'default value header
         Dim invoiceRef As String = ""
         Dim docDate As Date, priceLevel As Integer
@@ -950,6 +957,8 @@ Module ExportImportForMAC5Module
             fs.Close()
 
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
+            If fs IsNot Nothing Then fs.Close()
             resultText = ex.ToString()
             Return False
         End Try
@@ -1003,6 +1012,7 @@ Module ExportImportForMAC5Module
                 docTypeTemp = MAC_DOCTYPE_FRANCHISE
             Case ExportToMAC5DataType.SaleDocument
                 toAccountCode = accountCode
+                docTypeTemp = MAC_DOCTYPE_SALE
 
         End Select
 

@@ -88,6 +88,8 @@ Public Class MAC5Tests
             Assert.Single(list)
             Assert.False(m.ImportExportDataFromMAC5_ReadDataFromMAC5TextFile(WriteFile(folder, good, good, "INV1,V001,2025-06-05,1,M002,2,40,0,2"), list, r))
             Assert.Equal("Invalid Data. DocumentDate is incorrect format(dd/mm/yyyy) at Row 3", r)
+            Assert.False(m.ImportExportDataFromMAC5_ReadDataFromMAC5TextFile(WriteFile(folder, "INV1,V001,31/04/2025,1,M002,2,40,0,2"), list, r))
+            Assert.Equal("Invalid Data. DocumentDate is incorrect format(dd/mm/yyyy) at Row 1", r)
             Assert.False(m.ImportExportDataFromMAC5_ReadDataFromMAC5TextFile(WriteFile(folder, "INV1,V001,05/06/2025,1,M001,3,25,0"), list, r))
             Assert.Equal("Invalid Data Length At Row 1", r)
             Assert.False(m.ImportExportDataFromMAC5_ReadDataFromMAC5TextFile(Path.Combine(folder, "none.txt"), list, r))
@@ -189,9 +191,9 @@ Public Class MAC5Tests
             Assert.True(m.ImportExportDataFromMAC5_ExportDataToMAC4ToTextFile(ExportToMAC5DataType.SaleDocument, folder, 0, #6/1/2025#, #6/30/2025#, "78", r), r)
             ' One header per inventory and day (date + inventory as its number, its accounting
             ' code, line count); sales leave stock, so amounts are negative, in the MAC5 unit.
-            Assert.Equal({"H|05/06/2025|0|050620252|AC-SA|2", "L|1|M001|AC-SA|AC-SA|-3|box", "L|2|M002|AC-SA|ST2|-5|piece",
-                          "H|06/06/2025|0|060620252|AC-SA|1", "L|1|M002|AC-SA|ST2|-3|piece",
-                          "H|05/06/2025|0|050620253|AC-SB|1", "L|1|M001|AC-SB|AC-SB|-1|box"},
+            Assert.Equal({"H|05/06/2025|21|050620252|AC-SA|2", "L|1|M001|AC-SA|AC-SA|-3|box", "L|2|M002|AC-SA|ST2|-5|piece",
+                          "H|06/06/2025|21|060620252|AC-SA|1", "L|1|M002|AC-SA|ST2|-3|piece",
+                          "H|05/06/2025|21|050620253|AC-SB|1", "L|1|M001|AC-SB|AC-SB|-1|box"},
                          ReadBack(Path.Combine(folder, "Export_doc_Sale.txt")).Select(Function(l) If(l(0) = "H", String.Join("|", l(0), l(1), l(2), l(3), l(9), l(19)),
                                                                     String.Join("|", l(0), l(1), l(2), l(4), l(8), l(11), l(14)))))
             ' One inventory only.
