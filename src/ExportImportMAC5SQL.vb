@@ -257,6 +257,7 @@ Friend Class ExportImportMAC5SQL
             " MaterialUnitMappingForImportExportData mied, MaterialDept md, MaterialGroup mg, CompanyProfile cp, UnitSmall us, UnitRatio ur,UnitLarge ul" & _
             " Where dd.DocumentID = d.DocumentID AND dd.ShopID = d.ShopID AND dd.ProductID = m.MaterialID AND " & _
             " mie.MaterialID = m.MaterialID And dd.Unitid = mie.UnitLargeID AND mied.MaterialCodeMapping = mie.MaterialCodeMapping AND " & _
+            " mied.UnitLargeID = mie.UnitLargeID AND " & _
             "  m.MaterialDeptID = md.MaterialDeptID AND md.MaterialGroupID = mg.MaterialGroupID AND m.Deleted = 0 AND" & _
             " md.Deleted = 0 AND " & _
             " mg.Deleted=0 AND cp.CompanyID = mg.MaterialLevelID and us.UnitSmallID = dd.ProductUnit AND" & _
