@@ -54,12 +54,14 @@ Public Class InventoryForInterface
                                                          unitSmallAmount As Decimal, materialNetPrice As Decimal, requestSmallAmount As Decimal, _
                                                          prepareSmallAmount As Decimal, transferSmallAmount As Decimal, roSmallAmount As Decimal, _
                                                          defaultForCompare As Integer) As String
-        ' selectUnitName is the only quoted value; the numbers are written as they convert to
-        ' text.
-        Return "(" & docDetailID & ", " & docID & ", " & docShopID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount & ", " & percentDiscount & ", " & _
-                    amountDiscount & "," & pricePerUnit & "," & markup & ", " & pricePerUnitBeforeMark & ", " & materialTax & ", " & taxType & ", " & _
+        ' selectUnitName is the only quoted value; the numbers are written as text in the
+        ' invariant culture.
+        Dim myCIFormatCheck As System.Globalization.CultureInfo
+        myCIFormatCheck = System.Globalization.CultureInfo.InvariantCulture
+        Return "(" & docDetailID & ", " & docID & ", " & docShopID & ", " & materialID & ", " & materialUnitSmallID & ", " & materialAmount.ToString(myCIFormatCheck) & ", " & percentDiscount.ToString(myCIFormatCheck) & ", " & _
+                    amountDiscount.ToString(myCIFormatCheck) & "," & pricePerUnit.ToString(myCIFormatCheck) & "," & markup.ToString(myCIFormatCheck) & ", " & pricePerUnitBeforeMark.ToString(myCIFormatCheck) & ", " & materialTax.ToString(myCIFormatCheck) & ", " & taxType & ", " & _
                     selectUnitID & ", '" & MySqlHelper.EscapeString(selectUnitName) & "', " & _
-                    unitSmallAmount & ", " & materialNetPrice & ", " & requestSmallAmount & ", " & prepareSmallAmount & ", " & transferSmallAmount & ", " & roSmallAmount & ", " & defaultForCompare & " )"
+                    unitSmallAmount.ToString(myCIFormatCheck) & ", " & materialNetPrice.ToString(myCIFormatCheck) & ", " & requestSmallAmount.ToString(myCIFormatCheck) & ", " & prepareSmallAmount.ToString(myCIFormatCheck) & ", " & transferSmallAmount.ToString(myCIFormatCheck) & ", " & roSmallAmount.ToString(myCIFormatCheck) & ", " & defaultForCompare & " )"
     End Function
 
     ''' <summary>
