@@ -71,7 +71,7 @@ Partial Class InventorySQL
         End If
         Dim sql As String = "Update Document Set DocumentStatus = 99, VoidBy = " & CStr(cancelBy) & ", " & _
                                 "UpdateDate = " & updateDate & ", CancelDate = " & updateDate & ", AlreadyExportToHQ = 0, AlreadyExportToBranch = 0 " & digIsUpdateDocDetail & "Where DocumentID = " & CStr(docID) & " AND ShopID = " & CStr(docShopID)
-        dbUtil.sqlExecute(sql, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
     Public Shared Function GetDocumentTypeTransferGroupProperty(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal docType As Integer, ByVal docTypeInTransferGroupColumn As Document_Data.DocumentFormType) As DataTable
         Dim sql As String
@@ -178,7 +178,7 @@ Partial Class InventorySQL
         End If
         Dim sql As String = "Update Document Set DocumentStatus = 2, DocumentDate = " & docDate & ", " & _
                                 "ApproveBy = " & CStr(approveBy) & ", UpdateDate = " & updateDate & ", ApproveDate = " & updateDate & ", AlreadyExportToHQ = 0, AlreadyExportToBranch = 0 " & digIsUpdateDocDetail & "Where DocumentID = " & CStr(docID) & " AND ShopID = " & CStr(docShopID)
-        dbUtil.sqlExecute(sql, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
     'Use in Approve Document on Group
     Public Shared Function ApproveGroupOfDocument(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal objTrans As MySql.Data.MySqlClient.MySqlTransaction, ByVal groupOfDocID As String, ByVal docShopID As Integer, ByVal docDate As String, ByVal approveBy As Integer, ByVal updateDate As String, ByVal hasIsUpdateDocDetail As Boolean) As Integer
@@ -190,6 +190,6 @@ Partial Class InventorySQL
         End If
         Dim sql As String = "Update Document Set DocumentStatus = 2, DocumentDate = " & docDate & ", " & _
                                 "ApproveBy = " & CStr(approveBy) & ", UpdateDate = " & updateDate & ", ApproveDate = " & updateDate & ", AlreadyExportToHQ = 0, AlreadyExportToBranch = 0 " & digIsUpdateDocDetail & "Where DocumentID IN ( " & groupOfDocID & ") AND ShopID = " & CStr(docShopID)
-        dbUtil.sqlExecute(sql, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
 End Class
