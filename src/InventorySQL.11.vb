@@ -108,18 +108,19 @@ Partial Class InventorySQL
         Else
             ' With SelectUnitLargeID keyed, each material keeps one row per large unit. The LEFT
             ' JOIN shows whether that row already exists. A null DefaultPrice is read as no row,
-            ' so the code inserts; otherwise it updates.
+            ' so the code inserts unless the previous line wrote the same key; otherwise it updates.
             strSQL = "Select m.MaterialID, dd.ProductPricePerUnit, dd.UnitSmallAmount, dd.ProductAmount, ur.UnitSmallRatio, " & _
              " ur.UnitSmallID, ur.UnitLargeID, mp.DefaultPrice From DocDetail dd JOIN Materials m ON dd.ProductID = m.MaterialID " & _
              " JOIN UnitRatio ur ON dd.UnitID = ur.UnitLargeID AND dd.ProductUnit = ur.UnitSmallID " & _
              " LEFT OUTER JOIN MaterialDefaultPrice mp  ON mp.MaterialID = dd.ProductID AND mp.SelectUnitLargeID = dd.UnitID " & _
+             If(updateWithInvID, " AND mp.InventoryID = " & defaultForInvID & " ", "") & _
              "Where  m.AutoUpdateMaterialPrice = 1 AND dd.DocumentID = " & docID & " AND dd.ShopID = " & docShopID & " AND dd.UnitSmallAmount <> 0 " & _
              "Order by MaterialID, ur.UnitLargeID, UnitSmallRatio "
             rsData = dbUtil.List(strSQL, objCnn, objTrans)
             For i = 0 To rsData.Rows.Count - 1
                 If rsData.Rows(i)("UnitSmallAmount") <> 0 Then
                     unitSmallPrice = (rsData.Rows(i)("ProductPricePerUnit") * rsData.Rows(i)("ProductAmount")) / rsData.Rows(i)("UnitSmallAmount")
-                    If IsDBNull(rsData.Rows(i)("DefaultPrice")) = False Then
+                    If IsDBNull(rsData.Rows(i)("DefaultPrice")) = False OrElse (i > 0 AndAlso CInt(rsData.Rows(i - 1)("MaterialID")) = CInt(rsData.Rows(i)("MaterialID")) AndAlso CInt(rsData.Rows(i - 1)("UnitLargeID")) = CInt(rsData.Rows(i)("UnitLargeID"))) Then
                         strSQL = "Update MaterialDefaultPrice Set DefaultPrice = " & unitSmallPrice & ", UnitSmallID = " & rsData.Rows(i)("UnitSmallID") & ", UnitSmallAmount = " & rsData.Rows(i)("UnitSmallAmount") & ", UnitSmallRatio = " & rsData.Rows(i)("UnitSmallRatio") & " Where MaterialID = " & rsData.Rows(i)("MaterialID") & " AND SelectUnitLargeID = " & rsData.Rows(i)("UnitLargeID")
                         If updateWithInvID = True Then
                             strSQL = strSQL & " AND InventoryID = " & defaultForInvID
