@@ -121,13 +121,13 @@ Partial Class InventorySQL
     Public Shared Function TestReferedDocumentHasMaterialAmountLeft(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal docRefID As Integer, ByVal docRefShopID As Integer, ByVal staffID As Integer) As Boolean
         Dim dtResult As DataTable
         ' The table name carries staffID so that calls for different staff use separate
-        ' scratch tables; two calls with the same staffID at once would share one table. In
-        ' MySQL, DROP TABLE and CREATE TABLE on a regular table end any open transaction with
-        ' an implicit commit, so objTrans is committed at these steps.
-        Dim sqlStr As String = "Drop Table If Exists DocDetailReferFrom" & staffID & ";"
+        ' scratch tables; two calls with the same staffID at once on one connection would
+        ' share one table. It is a temporary table, and in MySQL DROP TEMPORARY TABLE and
+        ' CREATE TEMPORARY TABLE do not commit objTrans.
+        Dim sqlStr As String = "Drop Temporary Table If Exists DocDetailReferFrom" & staffID & ";"
         dbUtil.sqlExecute(sqlStr, objCnn, objTrans)
 
-        sqlStr = "Create Table If Not Exists DocDetailReferFrom" & staffID & _
+        sqlStr = "Create Temporary Table If Not Exists DocDetailReferFrom" & staffID & _
                  " (MaterialID int NOT NULL, MaterialSmallAmount decimal(18,4), UnitSmallID int NOT NULL); "
         dbUtil.sqlExecute(sqlStr, objCnn, objTrans)
 
@@ -139,14 +139,15 @@ Partial Class InventorySQL
         dbUtil.sqlExecute(sqlStr, objCnn, objTrans)
 
         ' Adds one negative row per product and unit, holding the total on documents that
-        ' refer to the source, skipping status 0 and 99. Joining the scratch table keeps only
-        ' products and units that the source document has. For example, source 10, referring
+        ' refer to the source, skipping status 0 and 99. Only products and units that the
+        ' source document has are kept. For example, source 10, referring
         ' documents 4 and 3, gives rows 10 and -7.
         sqlStr = "Insert INTO DocDetailReferFrom" & staffID & _
-                 " Select dd.ProductID, - Sum(dd.UnitSmallAmount), ProductUnit From Document d, DocDetail dd, DocDetailReferFrom" & staffID & _
-                 " dr Where d.DocumentIDRef = " & docRefID & " AND d.DocIDRefShopID = " & docRefShopID & _
+                 " Select dd.ProductID, - Sum(dd.UnitSmallAmount), ProductUnit From Document d, DocDetail dd" & _
+                 " Where d.DocumentIDRef = " & docRefID & " AND d.DocIDRefShopID = " & docRefShopID & _
                  " AND  d.DocumentID = dd.DocumentID AND dd.ShopID = d.ShopID AND d.DocumentStatus NOT IN (0,99) AND " & _
-                 " dd.ProductID = dr.MaterialID AND dd.ProductUnit = dr.UnitSmallID Group by dd.ProductID, dd.ProductUnit "
+                 " EXISTS (Select 1 From DocDetail src Where src.DocumentID = " & docRefID & " AND src.ShopID = " & docRefShopID & _
+                 " AND src.ProductID = dd.ProductID AND src.ProductUnit = dd.ProductUnit) Group by dd.ProductID, dd.ProductUnit "
         dbUtil.sqlExecute(sqlStr, objCnn, objTrans)
 
         ' The net per material and unit is kept only while it stays above zero. In the
@@ -158,7 +159,7 @@ Partial Class InventorySQL
 
         ' The result is already read into dtResult, so the table can be dropped before testing
         ' it.
-        sqlStr = "Drop Table If Exists DocDetailReferFrom" & staffID & ";"
+        sqlStr = "Drop Temporary Table If Exists DocDetailReferFrom" & staffID & ";"
         dbUtil.sqlExecute(sqlStr, objCnn, objTrans)
 
         If dtResult.Rows.Count = 0 Then

@@ -261,10 +261,10 @@ Partial Class InventorySQL
 
     Public Shared Function GetDocumentHasMaterialAmountLeftFromGroupOfReferDocument(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal staffID As Integer) As DataTable
         Dim sql As String
-        sql = "Drop Table If Exists DocDetailReferFrom" & staffID & ";"
+        sql = "Drop Temporary Table If Exists DocDetailReferFrom" & staffID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
-        sql = "Create Table If Not Exists DocDetailReferFrom" & staffID & " (DocumentID int NOT NULL, DocShopID int NOT NULL, MaterialID int NOT NULL, " & _
+        sql = "Create Temporary Table If Not Exists DocDetailReferFrom" & staffID & " (DocumentID int NOT NULL, DocShopID int NOT NULL, MaterialID int NOT NULL, " & _
         " MaterialSmallAmount decimal(18,4), UnitSmallID int NOT NULL); "
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
@@ -287,7 +287,7 @@ Partial Class InventorySQL
         sql = "Select DocumentID, DocShopID, MaterialID, Sum(MaterialSmallAmount), UnitSmallID From DocDetailReferFrom" & staffID & " Group by DocumentID, DocShopID, MaterialID, UnitSmallID Having Sum(MaterialSmallAmount) > 0 Order by DocShopID, DocumentID "
 
         GetDocumentHasMaterialAmountLeftFromGroupOfReferDocument = dbUtil.List(sql, objCnn, objTrans)
-        sql = "Drop Table If Exists DocDetailReferFrom" & staffID & ";"
+        sql = "Drop Temporary Table If Exists DocDetailReferFrom" & staffID & ";"
         dbUtil.sqlExecute(sql, objCnn, objTrans)
 
     End Function
