@@ -61,7 +61,7 @@ Partial Class InventorySQL
 
         dtResult = dbUtil.List(strSQL, objCnn)
 
-        strSQL = "Drop Table If Exists DocumentForCalculateStock" & staffID & ";"
+        strSQL = "Drop Table If Exists DocumentForCalculateRefillStock" & staffID & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
         strSQL = "Drop Table If Exists CurrentMaterailInStockForRefill" & staffID & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
@@ -198,7 +198,7 @@ Partial Class InventorySQL
             End If
 
             'Update document detail
-            strSQL = "Update DocDetail Set ProductPricePerUnit = " & avgPrice & ", ProductNetPrice = " & materialNetPrice & " " & _
+            strSQL = "Update DocDetail Set ProductPricePerUnit = " & avgPrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", ProductNetPrice = " & materialNetPrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & _
                     "Where DocumentID = " & docID & " AND ShopID = " & docShopID & " AND " & _
                     "   DocDetailID = " & dtDocDetail.Rows(index).Item("DocDetailID")
 
@@ -319,7 +319,7 @@ Partial Class InventorySQL
                 " ProductPricePerUnit = " & pricePerUnit & ", PricePerUnitBeforeMark = " & pricePerUnitBeforeMark & ", " & _
                 " ProductNetPrice = " & netPrice & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & _
                 " AND DocDetailID = " & docDetailID
-        dbUtil.sqlExecute(strSQL, objCnn, objTrans)
+        Return dbUtil.sqlExecute(strSQL, objCnn, objTrans)
 
     End Function
 
