@@ -174,7 +174,7 @@ Partial Class InventorySQL
         If Not isInvertDisplayInventory Then
             extendToInventory = " AND ProductLevelID IN (" & str & ") "
         Else
-            extendToInventory = " AND ProductLevelID NOT IN (" & str & ", " & toInvID & ") "
+            If toInvID = "" Then extendToInventory = " AND ProductLevelID NOT IN (" & str & ") " Else extendToInventory = " AND ProductLevelID NOT IN (" & str & ", " & toInvID & ") "
         End If
         sql = "Select ProductLevelID, ProductLevelCode, ProductLevelName From ProductLevel Where IsInv = 1 AND Deleted = 0 " & extendToInventory
 
