@@ -114,7 +114,7 @@ Partial Friend Class InventorySQL
                     strSQL += "Select dd.ProductID, Sum(dd.ProductAmount), Sum(dd.UnitSmallAmount), dd.UnitName,  dd.UnitID, dd.ProductUnit," & strInS & "From Document d, DocDetail dd " _
                         & "Where d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID AND  d.DocumentDate >= " & startDate & " AND d.DocumentDate <= " & toDate _
                         & " AND  d.DocumentTypeID = " & docType & " AND d.DocumentStatus In (" & docStatus & ") AND  d.ReceiveBy = 0 " & strInS2 _
-                        & "Group by dd.ProductID, dd.UnitName, dd.UnitID, dd.ProductUnit, d.ProductLevelID "
+                        & "Group by dd.ProductID, dd.UnitName, dd.UnitID, dd.ProductUnit," & strInS
                 End If
             Case 3
                 Select Case docForm
@@ -159,7 +159,7 @@ Partial Friend Class InventorySQL
                        & "Where d.DocumentID = dd.DocumentID AND d.ShopID = dd.ShopID AND  d.DocumentDate >= " & startDate & " AND d.DocumentDate <= " & toDate _
                        & " AND  d.DocumentTypeID = " & docType & " AND d.DocumentStatus In (3,4) AND  " _
                        & "d.DocumentID = d2.DocumentIDRef AND d.ShopID = d2.DocIDRefShopID AND  d2.DocumentStatus = " & 2 & " " & strInS2 _
-                       & "Group by dd.ProductID, dd.UnitName, dd.UnitID, dd.ProductUnit, d.ProductLevelID "
+                       & "Group by dd.ProductID, dd.UnitName, dd.UnitID, dd.ProductUnit," & strInS
                 End If
         End Select
         dbUtil.sqlExecute(strSQL, objCnn)
