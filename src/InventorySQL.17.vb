@@ -279,7 +279,7 @@ Partial Friend Class InventorySQL
                 "Where DocumentTypeID = " & docTypeID & " AND InputBy = " & staffID & " " & _
                        "AND DocumentStatus = 0 " & _
                        "AND ShopID <> 0 " & _
-                       "AND d.ProductLevelID = d.ProductLevelID " & _
+                       "AND d.ProductLevelID = pl.ProductLevelID " & _
                 "Order by DocumentID, ShopID "
         Return dbUtil.List(strSQLTempDoc, objCnn)
     End Function
