@@ -390,7 +390,7 @@ Partial Class InventorySQL
     ' materials returns one row for each of them.
     strSQL = "Select it.*, m.MaterialID, m.MaterialName " & _
              "From InsertDocDetailFromTextFile" & CStr(staffID) & " it " & _
-             "LEFT OUTER JOIN Materials m ON  (m.MaterialCode = it.MaterialCode) OR (m.MaterialBarCode = it.MaterialCode) AND m.Deleted = 0 "
+             "LEFT OUTER JOIN Materials m ON  ((m.MaterialCode = it.MaterialCode) OR (m.MaterialBarCode = it.MaterialCode)) AND m.Deleted = 0 "
     Return dbUtil.List(strSQL, objCnn)
   End Function
 
