@@ -215,14 +215,14 @@ Partial Friend Class InventorySQL
                sql = "Select m.* From " & strStockTableName & " st INNER JOIN Materials m ON st.MaterialID = m.MaterialID " _
                    & " LEFT OUTER JOIN " & strDocTableDetail & " dd ON  dd.ProductID = m.MaterialID " _
                    & "AND dd.DocumentID = " & docID & " AND dd.ShopID = " & docShopID _
-                   & " AND  st.ProductLevelID = st.ShopID Where dd.ProductID IS NULL " _
+                   & " Where dd.ProductID IS NULL AND  st.ProductLevelID = st.ShopID " _
                    & "AND m.Deleted = 0 AND st.ProductLevelID = " & invID
            Else
                sql = "Select m.* From StockCountMaterial st INNER JOIN Materials m ON st.MaterialID = m.MaterialID " _
                     & " INNER JOIN StockCountMaterialSetting sts ON sts.StockCountTypeID = st.StockCountTypeID " _
                     & "AND sts.LangID = 1 AND  sts.DocumentTypeID = " & docTypeID & "  LEFT OUTER JOIN " & strDocTableDetail & " dd ON  dd.ProductID = m.MaterialID " _
                     & "AND dd.DocumentID = " & docID & " AND dd.ShopID = " & docShopID _
-                    & " AND  st.ProductLevelID = st.ShopID Where dd.ProductID IS NULL " _
+                    & " Where dd.ProductID IS NULL AND  st.ProductLevelID = st.ShopID " _
                     & "AND m.Deleted = 0 AND st.ProductLevelID = " & invID
 
            End If
