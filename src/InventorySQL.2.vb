@@ -254,7 +254,7 @@ Partial Class InventorySQL
                  "From Document d, DocumentType dt " & _
                  "Where d.DocumentTypeID = " & 10 & " AND d.ProductLevelID = " & invID & _
                  " AND  d.DocumentDate = " & transferStockDate & " AND  " & _
-                 "d.DocumentTypeID = dt.DocumentTypeID AND dt.LangID = " & langID & " AND dt.ComputerID = 0 "
+                 "d.ShopID = dt.ShopID AND d.DocumentTypeID = dt.DocumentTypeID AND dt.LangID = " & langID & " AND dt.ComputerID = 0 "
 
         Return dbUtil.List(sqlStm, objCnn)
 
@@ -446,7 +446,7 @@ Partial Class InventorySQL
 
         sqlStm = "Update " & strTable & " Set " & colName & " = UnitSmallAmount, DefaultInCompare = 1 Where DocumentID = " & docID & " AND ShopID = " & docShopID
 
-        dbUtil.sqlExecute(sqlStm, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sqlStm, objCnn, objTrans)
     End Function
 
     Private Shared Function SetColunmNameForComapreAmount(ByVal docForm As Document_Data.DocumentFormType) As String
