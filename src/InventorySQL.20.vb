@@ -34,7 +34,7 @@ Partial Class InventorySQL
         Dim i As Integer
 
         'Creating table in Database to save temporary data
-        Dim TempTimeString As String = "_" & Format(Now, "ddMMyyHHmmss")
+        Dim TempTimeString As String = "_" & Format(Now, "ddMMyyHHmmss") & "_" & System.Guid.NewGuid().ToString("N").Substring(0, 12)
         Dim strDocType As String = CStr(12)
 
         If displayOrderAmountPrefinish Then
@@ -61,8 +61,10 @@ Partial Class InventorySQL
         End If
 
         'Step 2: Tao table chua cac mat hang
-        Call MaterialSQL.Prefinish_StandardPAR_CreateSelectMaterialTempTable(dbUtil, objCnn, materialGroupID, materialDeptID, groupOfMaterialCode, "PrefinishSelectMaterial" & TempTimeString)
         Dim strSQL As String = ""
+        Dim dt As DataTable = Nothing
+        Try
+        Call MaterialSQL.Prefinish_StandardPAR_CreateSelectMaterialTempTable(dbUtil, objCnn, materialGroupID, materialDeptID, groupOfMaterialCode, "PrefinishSelectMaterial" & TempTimeString)
         Dim SelectValue As String
         Dim GroupByValue As String
         Dim OrderByValue As String
@@ -171,7 +173,8 @@ Partial Class InventorySQL
                          " Order By MaterialGroupCode, MaterialGroupName, MaterialDeptCode, MaterialDeptName, MaterialCode, MaterialName " & OrderByValue
         End If
 
-        Dim dt As DataTable = dbUtil.List(strSQL, objCnn)
+        dt = dbUtil.List(strSQL, objCnn)
+        Finally
 
         strSQL = "Drop Table If Exists PrefinishSelectMaterial" & TempTimeString & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
@@ -181,6 +184,7 @@ Partial Class InventorySQL
 
         strSQL = "Drop Table If Exists PrefinishAllMaterial" & TempTimeString & ";"
         dbUtil.sqlExecute(strSQL, objCnn)
+        End Try
 
         Return dt
     End Function
