@@ -14,7 +14,7 @@ Partial Friend Class InventorySQL
         End If
         Dim sql = "Update DocDetail Set " & compareStr & " = " & smallAmount & " Where DocumentID = " & docID & " AND ShopID = " & docShopID & _
             " AND DocDetailID = " & docDetailID
-        dbUtil.sqlExecute(sql, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
     Public Shared Function InsertDocumentDetail(ByVal dbUtil As POSControl.CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal dtDocDetailField As DataTable, _
                                                 ByVal docID As Integer, ByVal docShopID As Integer, ByVal docDetailID As Integer, _
@@ -171,6 +171,6 @@ Partial Friend Class InventorySQL
         Dim sql As String = "Update Document Set DocumentIDRef = " & docRefID & ", DocIDRefShopID = " & docRefShopID & ", UpdateDate = " & _
             updateDate & ", AlreadyExportToHQ = 0, AlreadyExportToBranch = 0 " & IsUpdateDocDetailStr & "Where DocumentID = " & docID & _
             " AND ShopID = " & docShopID
-        Call dbUtil.sqlExecute(sql, objCnn, objTrans)
+        Return dbUtil.sqlExecute(sql, objCnn, objTrans)
     End Function
 End Class
