@@ -108,7 +108,7 @@ Partial Class InventorySQL
 
             ' First pass matches exact lines on product, unit and price, plus supplier code when
             ' the line has one. Matched rows are marked so the second pass skips them.
-            Dim drRefDoc() As DataRow = dtRefDoc.Select(strSQL1)
+            Dim drRefDoc() As DataRow = dtRefDoc.Select(strSQL1 & " AND AlreadyProcess = 0")
             For j As Integer = 0 To drRefDoc.Length - 1
                 dtDetail.Rows(i)("UnitSmallAmount") -= drRefDoc(j)("UnitSmallAmount") ''tru số lượng nhỏ rối. ok  
                 drRefDoc(j)("AlreadyProcess") = 1
@@ -176,7 +176,7 @@ Partial Class InventorySQL
                             ", ProductTax = " & dtDetail.Rows(i)("ProductTax") & ", UnitSmallAmount = " & dtDetail.Rows(i)("UnitSmallAmount") & _
                             ", ProductNetPrice = " & dtDetail.Rows(i)("ProductNetPrice") & _
                             ", DefaultInCompare = 1 " & strSQL2 & _
-                            "Where DocumentID = " & dtDetail.Rows(i)("DocumentID") & _
+                            " Where DocumentID = " & dtDetail.Rows(i)("DocumentID") & _
                             " AND ShopID = " & dtDetail.Rows(i)("ShopID") & " AND " & _
                             " DocDetailID = " & dtDetail.Rows(i)("DocDetailID")
                 dbUtil.sqlExecute(strSQL3, objCnn, objTrans)
