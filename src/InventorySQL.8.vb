@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports System.Globalization
 Imports pRoMiSeUtil.pRoMiSeUtil
 Imports POSTypeClass
 Imports POSDBSQLFront.POSSQLFront
@@ -240,7 +241,7 @@ Partial Class InventorySQL
             End If
 
             ' Walks the unit rows of the current material until the MaterialID changes.
-            Do While dtbCurrentAmount.Rows.Count > j
+            Do While dtbCurrentAmount.Rows.Count >= j
                 Dim nextMaterialID As Integer
                 If j = dtbCurrentAmount.Rows.Count Then
                     nextMaterialID = -1
@@ -293,11 +294,11 @@ Partial Class InventorySQL
                             End If
                         Else
                             'Trung voi don vi trong bang, cap nhat truc tiep khong can insert
-                            materialAmount = amountSmallQuantity
-                            smallAmount = roundAmountSmallQuantity
+                            smallAmount = CType(amountSmallQuantity * convertRatio, Decimal) + roundAmountSmallQuantity
+                            materialAmount = smallAmount / convertRatio
                             If hasTocalculatePrice = True Then
-                                largeNetPrice = (amountSmallQuantity * smallNetPrice) / currentSmallAmount
-                                largeTax = (amountSmallQuantity * smallProductTax) / currentSmallAmount
+                                largeNetPrice = (smallAmount * smallNetPrice) / currentSmallAmount
+                                largeTax = (smallAmount * smallProductTax) / currentSmallAmount
                             End If
                             ' The remainder goes onto the line just inserted instead of adding a
                             ' second line with the same unit.
@@ -314,10 +315,10 @@ Partial Class InventorySQL
                     ' Each unit in turn takes as many whole multiples as fit, and the rest carries
                     ' on to the next row.
                     convertRatio = CType(dtbCurrentAmount.Rows(j)("UnitSmallRatio") / dtbCurrentAmount.Rows(j)("UnitLargeRatio"), Decimal)
-                    ' \ converts both Decimal operands to Long before dividing, so whole-number
-                    ' ratios and amounts are assumed. For example, 50 left at ratio 24 gives 2
+                    ' The quotient is truncated to whole units, and Mod keeps any fraction in the
+                    ' remainder. For example, 50 left at ratio 24 gives 2
                     ' units (48 small) with 2 carried.
-                    amountSmallQuantity = CType(roundAmountSmallQuantity \ convertRatio, Decimal)
+                    amountSmallQuantity = Decimal.Truncate(roundAmountSmallQuantity / convertRatio)
                     roundAmountSmallQuantity = CType(roundAmountSmallQuantity Mod convertRatio, Decimal)
                     ' A unit that cannot take even one multiple writes no line.
                     If amountSmallQuantity > 0 Then
@@ -484,14 +485,14 @@ Partial Class InventorySQL
             ' ReferenceNetPrice and ReferenceProductTax receive the same net price and tax as
             ' ProductNetPrice and ProductTax.
             strDocDetailAllColumn = strDocDetailAllColumn & ", SupplierMaterialCode, DeliveryCost, ReferenceNetPrice, ReferenceProductTax "
-            insertValue3 = ", '" & ReplaceSuitableStringForSQL(supplierMaterialCode) & "', " & CStr(deliveryCost) & ", " & CStr(materialNetPrice) & ", " & CStr(materialTax) & " "
+            insertValue3 = ", '" & ReplaceSuitableStringForSQL(supplierMaterialCode) & "', " & deliveryCost.ToString(CultureInfo.InvariantCulture) & ", " & materialNetPrice.ToString(CultureInfo.InvariantCulture) & ", " & materialTax.ToString(CultureInfo.InvariantCulture) & " "
         End If
 
         Dim hasExtraValue1 As Boolean = DocumentUtil.HasFieldInDataTable(dtDocDetailField, "ExtraValue1")
         If hasExtraValue1 = True Then
             strDocDetailAllColumn = strDocDetailAllColumn & ", DeliveryCost2, ExtraValue1, ExtraValue2, ExtraValue3, ExtraValue4, ExtraValue5, ExtraText1, ExtraText2, ExtraText3, ExtraText4, ExtraText5 "
             insertValue3 = insertValue3 & _
-                ", " & CStr(deliveryCost2) & ", " & CStr(extraValue1) & ", " & CStr(extraValue2) & ", " & CStr(extraValue3) & ", " & CStr(extraValue4) & ", " & CStr(extraValue5) & ", " & _
+                ", " & deliveryCost2.ToString(CultureInfo.InvariantCulture) & ", " & extraValue1.ToString(CultureInfo.InvariantCulture) & ", " & extraValue2.ToString(CultureInfo.InvariantCulture) & ", " & extraValue3.ToString(CultureInfo.InvariantCulture) & ", " & extraValue4.ToString(CultureInfo.InvariantCulture) & ", " & extraValue5.ToString(CultureInfo.InvariantCulture) & ", " & _
                 "'" & ReplaceSuitableStringForSQL(extraText1) & "', '" & ReplaceSuitableStringForSQL(extraText2) & "', '" & ReplaceSuitableStringForSQL(extraText3) & "', '" & ReplaceSuitableStringForSQL(extraText4) & "', '" & ReplaceSuitableStringForSQL(extraText5) & "' "
         End If
         Dim strAmountColumn As String
@@ -515,9 +516,9 @@ Partial Class InventorySQL
                                         strAmountColumn & ", DefaultInCompare" & strDocDetailAllColumn & ") " & _
                                         "VALUES (" & newDocDetailID & ", " & docID & ", " & _
                                         docShopID & ", " & materialID & ", " & _
-                                        unitSmallID & ", " & materialAmount & ", " & pricePerUnit & ", " & _
-                                         materialTax & ", " & materialTaxType & ", '" & ReplaceSuitableStringForSQL(unitName) & "', " & materialSmallAmount & ", " & unitLargeID & ", " & materialNetPrice & ", " & _
-                                        originalSmallAmount & ", 1" & insertValue3 & ")"
+                                        unitSmallID & ", " & materialAmount.ToString(CultureInfo.InvariantCulture) & ", " & pricePerUnit.ToString(CultureInfo.InvariantCulture) & ", " & _
+                                         materialTax.ToString(CultureInfo.InvariantCulture) & ", " & materialTaxType & ", '" & ReplaceSuitableStringForSQL(unitName) & "', " & materialSmallAmount.ToString(CultureInfo.InvariantCulture) & ", " & unitLargeID & ", " & materialNetPrice.ToString(CultureInfo.InvariantCulture) & ", " & _
+                                        originalSmallAmount.ToString(CultureInfo.InvariantCulture) & ", 1" & insertValue3 & ")"
         dbUtil.sqlExecute(strSQL, objCnn, objTrans)
     End Function
 
