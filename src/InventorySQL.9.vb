@@ -267,7 +267,7 @@ Partial Friend Class InventorySQL
         ' The MaxDocumentNumber row holds the last number issued, so document and batch numbers
         ' are counted separately per shop, type and month.
         sql = "Select MaxDocumentNumber From MaxDocumentNumber Where DocumentYear = " & curYear & " AND DocumentMonth = " & curMonth & _
-              " AND  DocType = " & docType & " AND ShopID = " & docShopID & " AND IsDocumentOrBatch = " & isDocOrBatch
+              " AND  DocType = " & docType & " AND ShopID = " & docShopID & " AND IsDocumentOrBatch = " & isDocOrBatch & " FOR UPDATE"
         dt = dbUtil.List(sql, objCnn, objTrans)
         ' With no counter row for this month, the counter is seeded from the numbers already
         ' stored, so numbers keep going after a counter row is lost.
