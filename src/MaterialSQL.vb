@@ -791,7 +791,11 @@ Class MaterialSQL
         Dim strList As String
         strList = "Select m.MaterialID, m.MaterialName, ul.UnitLargeName, us.UnitSmallName, ur.* From Materials m, UnitRatio ur, UnitLarge ul, UnitSmall us " _
                 & "Where m.UnitSmallID = us.UnitSmallID AND us.UnitSmallID = ur.UnitSmallID AND ur.UnitLargeID = ul.UnitLargeID AND " _
-                & " m.Deleted = 0 AND ur.Deleted = 0 Order By m.MaterialID, ur.UnitSmallID "
+                & " m.Deleted = 0 AND ur.Deleted = 0 "
+        If groupOfMaterialID <> "" Then
+            strList = strList & " AND m.MaterialID IN (" & groupOfMaterialID & ") "
+        End If
+        strList = strList & "Order By m.MaterialID, ur.UnitSmallID "
         Return dbUtil.List(strList, objCnn)
     End Function
     Public Shared Function Prefinish_StandardPAR_DeletePARSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal objTrans As MySqlTransaction, ByVal groupOfMaterialID As String) As Integer
