@@ -224,10 +224,11 @@ Public Class DocumentWithCompareMaterial_Data
             If addMaterial = False Then
                 '==Find The Unit,etc.
                 Dim displayDocDetail As New DocumentDetail_Data
-                ' The loop variable keeps the first matching detail line after Exit For. Its
-                ' code, name, VAT type and fallback unit are taken from that line.
-                For Each displayDocDetail In docDetailList
-                    If displayDocDetail.MaterialID = materialID Then
+                ' displayDocDetail holds the first matching detail line, or stays empty when
+                ' none matches. Its code, name, VAT type and fallback unit are taken from it.
+                For Each detailLine As DocumentDetail_Data In docDetailList
+                    If detailLine.MaterialID = materialID Then
+                        displayDocDetail = detailLine
                         Exit For
                     End If
                 Next
