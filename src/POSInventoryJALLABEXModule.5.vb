@@ -49,16 +49,18 @@ Partial Public Class POSInventoryJALLABEXModule
             'Automatic do Delivery.DRO
             If pRoMiSeProgramProperty.ProgramPropertyFunction.GetProgramPropertyValue(clsVariable.ProgramPropertyList, 1, 0) = 1 Then
                 ' With program property 1 set to 1, the DRO helper receives only the selected
-                ' indexes, and a False from it returns at once.
+                ' indexes, and a False from it rolls back, drops the temp table and returns.
                 If DocumentUtil.MultipleDocument_AutoCreateDROForGroupOfTransferDocument(clsVariable, SQLTrans, selectIndexInList, searchTransferList, curDateTime, resultText) = False Then
+                    SQLTrans.Rollback()
+                    InventorySQL.DropMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, approveStaffID)
                     Return False
                 End If
             Else
-                ' Without automatic DRO, every entry of searchTransferList is inserted into the
-                ' matching table, not only the selected ones, with 0 and 0 in the two numeric
+                ' Without automatic DRO, every selected entry of searchTransferList is inserted
+                ' into the matching table, with 0 and 0 in the two numeric
                 ' slots.
-                For i = 0 To searchTransferList.Count - 1
-                    docData = searchTransferList(i)
+                For i = 0 To selectIndexInList.Length - 1
+                    docData = searchTransferList(selectIndexInList(i))
                     InventorySQL.InsertDataIntoMatchingSelectDocumentTempTable(clsVariable.DocDBUtil, clsVariable.DocConn, SQLTrans, approveStaffID, docData.DocumentID, docData.DocumentShopID, docData.DocumentRefID, docData.DocumentRefShopID, 0, 0, pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(docData.DocumentDate))
                 Next
             End If
