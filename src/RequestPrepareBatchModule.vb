@@ -201,11 +201,15 @@ Module RequestPrepareBatchModule
         Select Case requestPrepareBatchData.RequestBatchData.BatchStatus
             Case 0
                 'Cancel DB Data
-                DocumentBatchModule.CancelBatchAndAllDocumentInBatch(clsVariable, cancelStaffID, requestPrepareBatchData.RequestBatchData, resultText)
+                If DocumentBatchModule.CancelBatchAndAllDocumentInBatch(clsVariable, cancelStaffID, requestPrepareBatchData.RequestBatchData, resultText) = False Then
+                    Return False
+                End If
                 ' A prepare batch ID and shop of 0 and 0 means no prepare batch is linked, so only
                 ' the request batch is cancelled.
                 If Not (requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentBatchID = 0 And requestPrepareBatchData.PrepareMatrixBatchData.BatchData.DocumentShopID = 0) Then
-                    DocumentBatchModule.CancelBatchAndAllDocumentInBatch(clsVariable, cancelStaffID, requestPrepareBatchData.PrepareMatrixBatchData.BatchData, resultText)
+                    If DocumentBatchModule.CancelBatchAndAllDocumentInBatch(clsVariable, cancelStaffID, requestPrepareBatchData.PrepareMatrixBatchData.BatchData, resultText) = False Then
+                        Return False
+                    End If
                 End If
                 resultText = ""
                 Return True
@@ -439,6 +443,7 @@ Module RequestPrepareBatchModule
             If CheckAndAddPrepareDocumentFromAddRequestDocumentInBatch(clsVariable, dbTrans, existingInvIDList, _
                                                                              updateDateTime, requestBatchData, resultText) = False Then
                 resultText = errorMsg & ": " & resultText
+                dbTrans.Rollback()
                 Return False
             End If
 
@@ -598,7 +603,6 @@ Module RequestPrepareBatchModule
                     ' Each value row is joined with ", " and the trailing separator is cut off
                     ' before the grouped insert.
                     allSQLPrepareDocument.Append(sqlText & ", ")
-                    requestBatchData.PrepareMatrixBatchData.BatchData.DocumentInBatchList.Add(sumDocDetail)
                     rowCount = rowCount + 1
                 Else
                     '3.3.1.1.2)---- Set To Link Saying This Prepare Document Was Added-------------------
@@ -868,6 +872,7 @@ Module RequestPrepareBatchModule
                         allPrepareDocDetail.UnitName = inMatrix.MaterialData.UnitLargeName
                         ' A new line's request amount starts equal to its small-unit amount.
                         allPrepareDocDetail.RequestSmallAmount = allPrepareDocDetail.UnitSmallAmount
+                        allPrepareDocDetail.MaterialVATType = inMatrix.MaterialData.MaterialTaxType
 
                         allPrepareDocDetail.DocumentID = docInBatch.DocumentID
                         allPrepareDocDetail.DocumentShopID = docInBatch.DocumentShopID
