@@ -61,6 +61,7 @@ Friend Module SummaryMatrialInDocumentReport
             Next l
         Next k
 
+        Return True
     End Function
 
     ''' <summary>
