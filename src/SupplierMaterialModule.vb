@@ -32,13 +32,13 @@ Module SupplierMaterialModule
                 ' description, 5 to 9 supplier codes one to five, 10 unit name.
                 newMapping.MaterialCode = Trim(tmpMapping(0))
                 newMapping.MaterialName = Trim(tmpMapping(2))
-                newMapping.UnitName = Trim(tmpMapping(10))
+                newMapping.UnitName = If(tmpMapping.Length > 10, Trim(tmpMapping(10)), "")
                 newMapping.SupplierMaterialCode = Trim(tmpMapping(1))
                 newMapping.Supplier1Code = Trim(tmpMapping(5))
                 newMapping.Supplier2Code = Trim(tmpMapping(6))
                 newMapping.Supplier3Code = Trim(tmpMapping(7))
                 newMapping.Supplier4Code = Trim(tmpMapping(8))
-                newMapping.Supplier5Code = Trim(tmpMapping(9))
+                newMapping.Supplier5Code = If(tmpMapping.Length > 9, Trim(tmpMapping(9)), "")
                 newMapping.PackSizeForPurchase = Trim(tmpMapping(3))
                 newMapping.Description = Trim(tmpMapping(4))
 
@@ -329,9 +329,9 @@ Module SupplierMaterialModule
 
 
                     If tmpMapping.Length >= 5 Then
-                        ' The fifth column is optional and is taken untrimmed. It is compared with
+                        ' The fifth column is optional and is trimmed. It is compared with
                         ' UnitLargeName in the specific-unit pass.
-                        newMapping.UnitName = tmpMapping(4)
+                        newMapping.UnitName = Trim(tmpMapping(4))
                     Else
                         newMapping.UnitName = ""
                     End If

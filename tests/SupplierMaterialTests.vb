@@ -36,6 +36,10 @@ Public Class SupplierMaterialTests
             Assert.True(m.ImportSupplierMaterial_ImportSupplierMaterialListToDatabase(list, r), r)
             Assert.Equal("S-FL:M001:piece:2 bags,S-SAME:M002:box:1 bag,S-SU:M002:box:1 bag",
                          TemplateTests.Str(conn, "SELECT Group_Concat(SupplierMaterialCode, ':', MaterialCode, ':', UnitName, ':', PackSizeForPurchase ORDER BY SupplierMaterialCode) FROM MappingSupplierMaterialCode"))
+
+            ' A row of nine columns has no fifth supplier code and no unit name.
+            Assert.True(m.ImportSupplierMaterial_LoadSupplierMaterialListFromArray({New String() {"M001", "S-9", "name", "1 bag", "desc", "V1", "", "", ""}}.ToList(), list, r), r)
+            Assert.Equal("Unit Name For This Material Not Found In Database.", list(0).ErrorText)
         End Using
     End Sub
 
