@@ -187,7 +187,7 @@ Module ViewSummaryMaterialReport
                                                                                                       dtReport.Rows(index)("MaterialGroupID"), dtReport.Rows(index)("MaterialGroupCode"), dtReport.Rows(index)("MaterialGroupName"), _
                                                                                                       dtReport.Rows(index)("MaterialDeptID"), dtReport.Rows(index)("MaterialDeptCode"), dtReport.Rows(index)("MaterialDeptName"), _
                                                                                                       dtReport.Rows(index)("MaterialID"), dtReport.Rows(index)("MaterialCode"), dtReport.Rows(index)("MaterialName"), _
-                                                                                                      materialAmount, materialUnitSmallAmount, materialUnitName, _
+                                                                                                      0, 0, materialUnitName, _
                                                                                                       MaterialSummaryForMultipleDocument_Data.DisplayLineType.DisplayMaterialAndAmount)
                     ' Every shop column starts at 0, so a shop with no row for this material shows
                     ' 0.
