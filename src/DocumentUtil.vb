@@ -609,13 +609,13 @@ Module DocumentUtil
 
     Friend Function ConvertCommaToPipeString(ByVal strData As String) As String
         Dim result As String = ""
-        Dim startDollar As Boolean = False
+        Dim insideQuotes As Boolean = False
         ' Commas outside double quotes become "|" and the quotes themselves are dropped. For
         ' example, a,"b,c",d becomes a|b,c|d.
         For i As Integer = 0 To Len(strData) - 1
             Select Case strData.Chars(i)
                 Case ","
-                    If startDollar = False Then
+                    If insideQuotes = False Then
                         result += "|"
                     Else
                         result += strData.Chars(i)
@@ -623,13 +623,13 @@ Module DocumentUtil
 
                 ' Inside quotes, a doubled quote adds one quote character.
                 Case """"
-                    If startDollar = True AndAlso i + 1 < Len(strData) AndAlso strData.Chars(i + 1) = """"c Then
+                    If insideQuotes = True AndAlso i + 1 < Len(strData) AndAlso strData.Chars(i + 1) = """"c Then
                         result += """"
                         i += 1
-                    ElseIf startDollar = True Then
-                        startDollar = False
+                    ElseIf insideQuotes = True Then
+                        insideQuotes = False
                     Else
-                        startDollar = True
+                        insideQuotes = True
                     End If
 
                 ' A "|" already in the data is copied as it is, so it will also split the field

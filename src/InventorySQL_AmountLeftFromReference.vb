@@ -294,7 +294,7 @@ Partial Class InventorySQL
                             End If
                         Else
                             'Trung voi don vi trong bang, cap nhat truc tiep khong can insert
-                            smallAmount = CType(amountSmallQuantity * convertRatio, Decimal) + roundAmountSmallQuantity
+                            smallAmount = amountSmallQuantity * convertRatio + roundAmountSmallQuantity
                             materialAmount = smallAmount / convertRatio
                             If hasTocalculatePrice = True Then
                                 largeNetPrice = (smallAmount * smallNetPrice) / currentSmallAmount
