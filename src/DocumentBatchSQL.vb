@@ -398,7 +398,7 @@ Class DocumentBatchSQL
             If isAlreadyRefer = 0 Then
                 sqlStr &= " AND (dl.BatchTypeID IS NULL OR dl.IsAlreadyCancel = 1) "
             Else
-                sqlStr &= " AND (dl.BatchTypeID IS NOT NULL OR dl.IsAlreadyCancel = 0) "
+                sqlStr &= " AND (dl.BatchTypeID IS NOT NULL AND dl.IsAlreadyCancel = 0) "
             End If
         End If
 
@@ -1260,7 +1260,8 @@ Class DocumentBatchSQL
         If isInvertDisplayInventory = False Then
             addInvIDSql = " AND ProductLevelID IN (" & sqlStr & ") "
         Else
-            addInvIDSql = " AND ProductLevelID NOT IN (" & sqlStr & ", " & invID & ") "
+            If invID <> "" Then sqlStr &= ", " & invID
+            addInvIDSql = " AND ProductLevelID NOT IN (" & sqlStr & ") "
         End If
 
         If checkForInvID <> "" Then

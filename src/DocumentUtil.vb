@@ -459,9 +459,9 @@ Module DocumentUtil
                                 0, 0, _
                                 FormatDateForMySQL(selectedTransfer.DocumentDate))
                     Next
-                    ' Exit Function here returns False and leaves resultText as the caller passed
-                    ' it. The same holds for an empty setting.
-                    Exit Function
+                    ' The caller approves them as it does with automatic receipts off. An empty
+                    ' setting returns False and leaves resultText as the caller passed it.
+                    Return True
                 End If
                 Dim currentDate As Date
                 Dim curRefDate As String

@@ -195,6 +195,7 @@ Module MaterialModule
                     toLargeRatio = allUnitDT.Rows(Num)("UnitSmallRatio") / allUnitDT.Rows(Num)("UnitLargeRatio")
             End Select
         Next
+        If fromUnitLargeID = toUnitLargeID Then toLargeRatio = fromLargeRatio
 
         ' Converts from the source unit to small units, then from small units to the target unit.
         ' Example: 2 dozen with a ratio of 12 gives 24 small units; with a crate ratio of 30, 24 /
@@ -404,8 +405,8 @@ Module MaterialModule
         'Get Default Price
         Dim defaultPriceInvID As Integer
         Select Case docForm
-            Case Document_Data.DocumentFormType.EditDocDetailIn Or _
-                 Document_Data.DocumentFormType.AddDocDetailIn Or _
+            Case Document_Data.DocumentFormType.EditDocDetailIn, _
+                 Document_Data.DocumentFormType.AddDocDetailIn, _
                  Document_Data.DocumentFormType.AddDocDetailBe
                 defaultPriceInvID = toInvID
             Case Else
@@ -454,7 +455,7 @@ Module MaterialModule
                 'Default Price
                 If materialUnitRatioDT.Rows(Num)("UnitLargeID") = materialPriceDefaultDT.Rows(Num1)("SelectUnitLargeID") Then
 
-                    unitLargePricePerUnit = (materialPriceDefaultDT.Rows(0)("DefaultPrice") * materialUnitRatioDT.Rows(Num)("UnitSmallRatio")) / materialUnitRatioDT.Rows(Num)("UnitLargeRatio")
+                    unitLargePricePerUnit = (materialPriceDefaultDT.Rows(Num1)("DefaultPrice") * materialUnitRatioDT.Rows(Num)("UnitSmallRatio")) / materialUnitRatioDT.Rows(Num)("UnitLargeRatio")
 
                     'Check IsDefault
                     If hasDefaultUnit = False Then

@@ -342,7 +342,7 @@ Partial Public Class POSInventoryJALLABEXModule
     ''' </summary>
     Public Function ApproveAdjustDocument(adjustDocData As AdjustDocument_Data, documentDate As Date, approveStaffID As Integer, ByRef resultText As String) As Boolean
         If UpdateAvgCostIntoDocDetailWhenApproveDocument(clsVariable, adjustDocData.DocumentID, adjustDocData.DocumentShopID, adjustDocData.AdjustDocumentType, _
-                                                         adjustDocData.DocumentDate, adjustDocData.DocumentInventoryID, False, resultText) = False Then
+                                                         documentDate, adjustDocData.DocumentInventoryID, False, resultText) = False Then
             Return False
         End If
 

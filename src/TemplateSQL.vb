@@ -690,10 +690,10 @@ Friend Class TemplateSQL
         End If
 
         dateCondi = ""
-        If fromDate <> Nothing Then
+        If toDate <> Nothing Then
             dateCondi = dateCondi & " AND d.FromDate <= " & FormatDateForMySQL(toDate) & " "
         End If
-        If toDate <> Nothing Then
+        If fromDate <> Nothing Then
             dateCondi = dateCondi & " AND d.ToDate >= " & FormatDateForMySQL(fromDate) & " "
         End If
 

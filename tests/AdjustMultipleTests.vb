@@ -118,6 +118,25 @@ Public Class AdjustMultipleTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnAdjustApprovedInALaterMonthTakesTheAverageCostOfThatMonth()
+        Using conn = Seed.Basic()
+            SeedDirectReceiveWithOneAdjust(conn)
+            ' Adjusts take the average cost; shop A received flour at 7 a piece in April.
+            Exec(conn, "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue, PropertyTextValue) VALUES (3, 118, 1, 0, '50');" &
+                "INSERT INTO Document (DocumentID, ShopID, DocumentTypeID, DocumentStatus, DocumentDate, ProductLevelID) VALUES (3, 2, 39, 2, '2024-04-01', 2);" &
+                "INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, ProductAmount, UnitID, UnitName, UnitSmallAmount, ProductNetPrice) VALUES (1, 3, 2, 101, 1, 10, 1, 'piece', 10, 70)")
+            Dim m = NewModule(conn, 1, Seed.ShopA)
+            Dim adj As AdjustDocument_Data = Nothing
+            Dim rt As String = ""
+            Assert.True(m.NewAdjustDocument(LoadMain(m), adj, rt), rt)
+            Assert.True(m.AddOrUpdateAdjustDocDetail(adj, 0, Seed.Flour, 5, 1, 5, 0, 5, 0, 0, 0, rt), rt)
+            Assert.True(m.SaveAdjustDocumentDataIntoDB(adj, New Date(2024, 3, 5), "", rt), rt)
+            Assert.True(m.ApproveAdjustDocument(adj, New Date(2024, 4, 6), 1, rt), rt)
+            Assert.Equal("7,7", String.Join(",", Rows(conn, "SELECT ProductPricePerUnit FROM DocDetail WHERE DocumentID = " & adj.DocumentID & " AND ShopID = 2 ORDER BY DocDetailID").Rows.Cast(Of DataRow)().Select(Function(r) CDec(r(0)).ToString("0.##"))))
+        End Using
+    End Sub
+
     Private Shared Function AdjustLines(conn As MySqlConnection, docID As Integer) As String
         Return String.Join(",", Rows(conn, "SELECT ProductID, ProductAmount, UnitSmallAmount, AdjustLinkGroup FROM DocDetail WHERE DocumentID = " & docID & " AND ShopID = 2 ORDER BY DocDetailID").Rows.Cast(Of DataRow)() _
                                .Select(Function(r) r(0) & ":" & CDec(r(1)).ToString("0.##") & ":" & CDec(r(2)).ToString("0.##") & ":" & r(3)))
@@ -230,7 +249,10 @@ Public Class AdjustMultipleTests
             Exec(conn, "UPDATE DocDetail SET ProductAmount = 1, UnitSmallAmount = 1 WHERE DocumentID = " & toB & " AND ShopID = 1 AND ProductID = 102")
             Assert.False(m.MultipleDocument_ApproveTransferDocument(New Integer() {}, found, rt))
             Assert.Equal(0L, CLng(Scalar(conn, "SELECT COUNT(*) FROM Document WHERE DocumentTypeID = 3 AND DocumentStatus = 2")))
-            Assert.True(m.MultipleDocument_ApproveTransferDocument({0, 1}, found, rt), rt)
+            ' A's transfer is approved with automatic receipts on for another type only.
+            Exec(conn, "INSERT INTO ProgramPropertyValue (ProgramTypeID, PropertyID, KeyID, PropertyValue, PropertyTextValue) VALUES (3, 1, 1, 1, '39')")
+            Assert.True(NewModule(conn, 1, Seed.Warehouse).MultipleDocument_ApproveTransferDocument({0}, found, rt), rt)
+            Assert.True(m.MultipleDocument_ApproveTransferDocument({1}, found, rt), rt)
             Assert.Equal("", rt)
             For Each id As Integer In {toA, toB}
                 Dim t As DataRow = DocRow(conn, id, Seed.Warehouse)

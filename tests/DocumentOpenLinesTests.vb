@@ -348,4 +348,24 @@ Public Class DocumentOpenLinesTests
             Assert.Equal("101/1 101/2 102/1 102/2", units(Document_Data.DOCUMENTTYPE_TRANSFER))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EachUnitTakesTheCostOfItsOwnUnitInTheInventoryOfItsForm()
+        Using conn = Seed.Basic()
+            SeedSavedDirectRO(conn)
+            ' Shop A's March costs: flour 10 a piece and 96 a box.
+            Exec(conn, "UPDATE DocumentTypeProperty SET DefaultPriceType = 2 WHERE DocumentTypeID = 39;" &
+                 "INSERT INTO MaterialCostGroup VALUES (1, '2024-03-01', '2024-03-31'); INSERT INTO MaterialCostGroupLinkInventory VALUES (1, 2);" &
+                 "INSERT INTO MaterialCostTable VALUES (1, 101, 1, 10, 1, 1), (1, 101, 2, 96, 1, 12)")
+            Dim m = NewModule(conn, 1, 1)
+            Dim d As New Document_Data
+            Dim rt As String = ""
+            Assert.True(m.LoadDocumentDetail(20, 1, False, -1, -1, d, rt), rt)
+            Dim prices = Function(invID As Integer) m.GetMaterialUnitNameForAddUpdateDocDetail(d, -1, Seed.Flour, False, invID).OrderBy(Function(u) u.UnitLargeID).Select(Function(u) u.DefaultPrice).ToArray()
+            Assert.Equal({10D, 96D}, prices(Seed.ShopA))
+            ' A line added to incoming stock is priced for the receiving inventory, here shop A.
+            d.DocumentForm = Document_Data.DocumentFormType.AddDocDetailIn
+            Assert.Equal({10D, 96D}, prices(Seed.ShopB))
+        End Using
+    End Sub
 End Class

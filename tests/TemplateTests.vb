@@ -213,6 +213,9 @@ Public Class TemplateTests
             Assert.Equal("", Ids(m.Template_SearchTemplateForNewDocument(Request, #1/1/2025#, Seed.ShopB, 1)))
             ' The head office (inventory 1) sees every template.
             Assert.Equal("1,2", Ids(m.Template_SearchTemplate(Request, #1/1/2024#, #12/31/2024#, Seed.Warehouse, 1)))
+            ' Only a start or only an end date bounds the search on that side alone.
+            Assert.Equal("1", Ids(m.Template_SearchTemplate(Request, #7/1/2024#, Nothing, Seed.Warehouse, 1)))
+            Assert.Equal("1", Ids(m.Template_SearchTemplate(Request, Nothing, #3/1/2024#, Seed.Warehouse, 1)))
 
             Assert.True(m.Template_UpdateTemplateShopLink(2, 1, "", r), r)
             Assert.Equal(0L, CLng(Scalar(conn, "SELECT Count(*) FROM DocumentTemplateShopLink WHERE TemplateID = 2")))
